@@ -1,0 +1,31 @@
+Imports Microsoft.VisualBasic
+
+Public Class ServiceConnector
+    Private Shared sv_cms As sv_cms.IcmsClient = Nothing
+    Private Shared _connection_error As String = Nothing
+    Public Shared Function ConnectServiceCMS() As sv_cms.IcmsClient
+        Try
+            sv_cms = New sv_cms.IcmsClient()
+            sv_cms.Open()
+            Return sv_cms
+        Catch ex As Exception
+            _connection_error = ex.Message
+            Return Nothing
+        End Try
+    End Function
+
+    Public Shared Function CloseService() As Boolean
+        Try
+            sv_cms.Close()
+            Return True
+        Catch ex As Exception
+            _connection_error = ex.Message
+            Return False
+        End Try
+    End Function
+    Public Shared ReadOnly Property ConnectionError() As String
+        Get
+            Return _connection_error
+        End Get
+    End Property
+End Class
