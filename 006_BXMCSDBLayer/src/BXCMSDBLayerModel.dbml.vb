@@ -219,16 +219,24 @@ Public Class BXCMSDataContext
 	End Function
     ''' <summary>
     ''' The parameterless constructor reads the "BXCMS" entry from the configuration file's
-    ''' connectionStrings section. If that entry is absent, the lookup yields Nothing and ToString
-    ''' throws before any database work.
+    ''' connectionStrings section and opens it through the ADO.NET provider that its providerName
+    ''' names (System.Data.SqlClient when it names none). If that entry is absent, the lookup yields
+    ''' Nothing and ToString throws before any database work.
     ''' </summary>
     Public Sub New()
-        MyBase.New(System.Configuration.ConfigurationManager.ConnectionStrings("BXCMS").ToString())
+        MyBase.New(NewConnection(System.Configuration.ConfigurationManager.ConnectionStrings("BXCMS")))
         ' The timeout is in seconds, so 3600 lets a single command run for up to one hour. Only
         ' this constructor sets it; contexts built by the other constructors keep the DataContext
         ' default.
         Me.CommandTimeout = 3600
     End Sub
+
+    Private Shared Function NewConnection(ByVal setting As System.Configuration.ConnectionStringSettings) As System.Data.Common.DbConnection
+        Dim connectionString As String = setting.ToString()
+        Dim connection As System.Data.Common.DbConnection = System.Data.Common.DbProviderFactories.GetFactory(If(String.IsNullOrEmpty(setting.ProviderName), "System.Data.SqlClient", setting.ProviderName)).CreateConnection()
+        connection.ConnectionString = connectionString
+        Return connection
+    End Function
 End Class
 
 ''' <summary>
@@ -581,6 +589,703 @@ Public Class sp_actionhistory_user_selectResult
         Set(ByVal value As String)
             If (String.Equals(Me._history_note, value) = False) Then
                 Me._history_note = value
+            End If
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Row type for sp_useraccount_select. Columns are matched to properties by name.
+''' </summary>
+<System.Runtime.Serialization.DataContractAttribute()> _
+Public Class sp_useraccount_selectResult
+
+    Private _account_id As Integer
+
+    Private _account_uid As String
+
+    Private _isAdmin As Boolean
+
+    Private _isActive As Boolean
+
+    Private _modUser As String
+
+    Private _modDT As System.Nullable(Of Date)
+
+    Private _SiteCounter As System.Nullable(Of Integer)
+
+    Private _ActionCounter As System.Nullable(Of Integer)
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_account_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=1)> _
+    Public Property account_id() As Integer
+        Get
+            Return Me._account_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._account_id = value) _
+                        = False) Then
+                Me._account_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_account_uid", DbType:="NVarChar(255) NOT NULL", CanBeNull:=False)> _
+    <System.Runtime.Serialization.DataMember(Order:=2)> _
+    Public Property account_uid() As String
+        Get
+            Return Me._account_uid
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._account_uid, value) = False) Then
+                Me._account_uid = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isAdmin", DbType:="Bit NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=3)> _
+    Public Property isAdmin() As Boolean
+        Get
+            Return Me._isAdmin
+        End Get
+        Set(ByVal value As Boolean)
+            If ((Me._isAdmin = value) _
+                        = False) Then
+                Me._isAdmin = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isActive", DbType:="Bit NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=4)> _
+    Public Property isActive() As Boolean
+        Get
+            Return Me._isActive
+        End Get
+        Set(ByVal value As Boolean)
+            If ((Me._isActive = value) _
+                        = False) Then
+                Me._isActive = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modUser", DbType:="NVarChar(255)")> _
+    <System.Runtime.Serialization.DataMember(Order:=5)> _
+    Public Property modUser() As String
+        Get
+            Return Me._modUser
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._modUser, value) = False) Then
+                Me._modUser = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modDT", DbType:="DateTime")> _
+    <System.Runtime.Serialization.DataMember(Order:=6)> _
+    Public Property modDT() As System.Nullable(Of Date)
+        Get
+            Return Me._modDT
+        End Get
+        Set(ByVal value As System.Nullable(Of Date))
+            If (Me._modDT.Equals(value) = False) Then
+                Me._modDT = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_SiteCounter", DbType:="Int")> _
+    <System.Runtime.Serialization.DataMember(Order:=7)> _
+    Public Property SiteCounter() As System.Nullable(Of Integer)
+        Get
+            Return Me._SiteCounter
+        End Get
+        Set(ByVal value As System.Nullable(Of Integer))
+            If (Me._SiteCounter.Equals(value) = False) Then
+                Me._SiteCounter = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_ActionCounter", DbType:="Int")> _
+    <System.Runtime.Serialization.DataMember(Order:=8)> _
+    Public Property ActionCounter() As System.Nullable(Of Integer)
+        Get
+            Return Me._ActionCounter
+        End Get
+        Set(ByVal value As System.Nullable(Of Integer))
+            If (Me._ActionCounter.Equals(value) = False) Then
+                Me._ActionCounter = value
+            End If
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Row type for sp_site_select. Columns are matched to properties by name.
+''' </summary>
+<System.Runtime.Serialization.DataContractAttribute()> _
+Public Class sp_site_selectResult
+
+    Private _site_id As Integer
+
+    Private _site_name As String
+
+    Private _site_url_prev As String
+
+    Private _site_url_prod As String
+
+    Private _site_svc_prev As String
+
+    Private _site_svc_prod As String
+
+    Private _site_max_file_size As System.Nullable(Of Long)
+
+    Private _isActive As System.Nullable(Of Boolean)
+
+    Private _BoxCounter As System.Nullable(Of Integer)
+
+    Private _account_id As System.Nullable(Of Integer)
+
+    Private _isSiteAdmin As System.Nullable(Of Boolean)
+
+    Private _isPublisher As System.Nullable(Of Boolean)
+
+    Private _isDeployer As System.Nullable(Of Boolean)
+
+    Private _modUser As String
+
+    Private _modDT As System.Nullable(Of Date)
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=1)> _
+    Public Property site_id() As Integer
+        Get
+            Return Me._site_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._site_id = value) _
+                        = False) Then
+                Me._site_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_name", DbType:="NVarChar(255) NOT NULL", CanBeNull:=False)> _
+    <System.Runtime.Serialization.DataMember(Order:=2)> _
+    Public Property site_name() As String
+        Get
+            Return Me._site_name
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._site_name, value) = False) Then
+                Me._site_name = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_url_prev", DbType:="NVarChar(1024)")> _
+    <System.Runtime.Serialization.DataMember(Order:=3)> _
+    Public Property site_url_prev() As String
+        Get
+            Return Me._site_url_prev
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._site_url_prev, value) = False) Then
+                Me._site_url_prev = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_url_prod", DbType:="NVarChar(1024)")> _
+    <System.Runtime.Serialization.DataMember(Order:=4)> _
+    Public Property site_url_prod() As String
+        Get
+            Return Me._site_url_prod
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._site_url_prod, value) = False) Then
+                Me._site_url_prod = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_svc_prev", DbType:="NVarChar(1024)")> _
+    <System.Runtime.Serialization.DataMember(Order:=5)> _
+    Public Property site_svc_prev() As String
+        Get
+            Return Me._site_svc_prev
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._site_svc_prev, value) = False) Then
+                Me._site_svc_prev = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_svc_prod", DbType:="NVarChar(1024)")> _
+    <System.Runtime.Serialization.DataMember(Order:=6)> _
+    Public Property site_svc_prod() As String
+        Get
+            Return Me._site_svc_prod
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._site_svc_prod, value) = False) Then
+                Me._site_svc_prod = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_site_max_file_size", DbType:="BigInt")> _
+    <System.Runtime.Serialization.DataMember(Order:=7)> _
+    Public Property site_max_file_size() As System.Nullable(Of Long)
+        Get
+            Return Me._site_max_file_size
+        End Get
+        Set(ByVal value As System.Nullable(Of Long))
+            If (Me._site_max_file_size.Equals(value) = False) Then
+                Me._site_max_file_size = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isActive", DbType:="Bit")> _
+    <System.Runtime.Serialization.DataMember(Order:=8)> _
+    Public Property isActive() As System.Nullable(Of Boolean)
+        Get
+            Return Me._isActive
+        End Get
+        Set(ByVal value As System.Nullable(Of Boolean))
+            If (Me._isActive.Equals(value) = False) Then
+                Me._isActive = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_BoxCounter", DbType:="Int")> _
+    <System.Runtime.Serialization.DataMember(Order:=9)> _
+    Public Property BoxCounter() As System.Nullable(Of Integer)
+        Get
+            Return Me._BoxCounter
+        End Get
+        Set(ByVal value As System.Nullable(Of Integer))
+            If (Me._BoxCounter.Equals(value) = False) Then
+                Me._BoxCounter = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_account_id", DbType:="Int")> _
+    <System.Runtime.Serialization.DataMember(Order:=10)> _
+    Public Property account_id() As System.Nullable(Of Integer)
+        Get
+            Return Me._account_id
+        End Get
+        Set(ByVal value As System.Nullable(Of Integer))
+            If (Me._account_id.Equals(value) = False) Then
+                Me._account_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isSiteAdmin", DbType:="Bit")> _
+    <System.Runtime.Serialization.DataMember(Order:=11)> _
+    Public Property isSiteAdmin() As System.Nullable(Of Boolean)
+        Get
+            Return Me._isSiteAdmin
+        End Get
+        Set(ByVal value As System.Nullable(Of Boolean))
+            If (Me._isSiteAdmin.Equals(value) = False) Then
+                Me._isSiteAdmin = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isPublisher", DbType:="Bit")> _
+    <System.Runtime.Serialization.DataMember(Order:=12)> _
+    Public Property isPublisher() As System.Nullable(Of Boolean)
+        Get
+            Return Me._isPublisher
+        End Get
+        Set(ByVal value As System.Nullable(Of Boolean))
+            If (Me._isPublisher.Equals(value) = False) Then
+                Me._isPublisher = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isDeployer", DbType:="Bit")> _
+    <System.Runtime.Serialization.DataMember(Order:=13)> _
+    Public Property isDeployer() As System.Nullable(Of Boolean)
+        Get
+            Return Me._isDeployer
+        End Get
+        Set(ByVal value As System.Nullable(Of Boolean))
+            If (Me._isDeployer.Equals(value) = False) Then
+                Me._isDeployer = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modUser", DbType:="NVarChar(255)")> _
+    <System.Runtime.Serialization.DataMember(Order:=14)> _
+    Public Property modUser() As String
+        Get
+            Return Me._modUser
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._modUser, value) = False) Then
+                Me._modUser = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modDT", DbType:="DateTime")> _
+    <System.Runtime.Serialization.DataMember(Order:=15)> _
+    Public Property modDT() As System.Nullable(Of Date)
+        Get
+            Return Me._modDT
+        End Get
+        Set(ByVal value As System.Nullable(Of Date))
+            If (Me._modDT.Equals(value) = False) Then
+                Me._modDT = value
+            End If
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Row type for sp_content_select. Columns are matched to properties by name.
+''' </summary>
+<System.Runtime.Serialization.DataContractAttribute()> _
+Public Class sp_content_selectResult
+
+    Private _content_id As Integer
+
+    Private _box_id As Integer
+
+    Private _content_desc As String
+
+    Private _content_text As String
+
+    Private _isDefault As Boolean
+
+    Private _isPublished As Boolean
+
+    Private _isDeployed As Boolean
+
+    Private _expire_dt As System.Nullable(Of Date)
+
+    Private _modUser As String
+
+    Private _modDT As System.Nullable(Of Date)
+
+    Private _DefaultContentForBox As System.Nullable(Of Integer)
+
+    Private _box_relative_url As String
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=1)> _
+    Public Property content_id() As Integer
+        Get
+            Return Me._content_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._content_id = value) _
+                        = False) Then
+                Me._content_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_box_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=2)> _
+    Public Property box_id() As Integer
+        Get
+            Return Me._box_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._box_id = value) _
+                        = False) Then
+                Me._box_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_desc", DbType:="NVarChar(255)")> _
+    <System.Runtime.Serialization.DataMember(Order:=3)> _
+    Public Property content_desc() As String
+        Get
+            Return Me._content_desc
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._content_desc, value) = False) Then
+                Me._content_desc = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_text", DbType:="NVarChar(MAX)")> _
+    <System.Runtime.Serialization.DataMember(Order:=4)> _
+    Public Property content_text() As String
+        Get
+            Return Me._content_text
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._content_text, value) = False) Then
+                Me._content_text = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isDefault", DbType:="Bit NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=5)> _
+    Public Property isDefault() As Boolean
+        Get
+            Return Me._isDefault
+        End Get
+        Set(ByVal value As Boolean)
+            If ((Me._isDefault = value) _
+                        = False) Then
+                Me._isDefault = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isPublished", DbType:="Bit NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=6)> _
+    Public Property isPublished() As Boolean
+        Get
+            Return Me._isPublished
+        End Get
+        Set(ByVal value As Boolean)
+            If ((Me._isPublished = value) _
+                        = False) Then
+                Me._isPublished = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_isDeployed", DbType:="Bit NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=7)> _
+    Public Property isDeployed() As Boolean
+        Get
+            Return Me._isDeployed
+        End Get
+        Set(ByVal value As Boolean)
+            If ((Me._isDeployed = value) _
+                        = False) Then
+                Me._isDeployed = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_expire_dt", DbType:="DateTime")> _
+    <System.Runtime.Serialization.DataMember(Order:=8)> _
+    Public Property expire_dt() As System.Nullable(Of Date)
+        Get
+            Return Me._expire_dt
+        End Get
+        Set(ByVal value As System.Nullable(Of Date))
+            If (Me._expire_dt.Equals(value) = False) Then
+                Me._expire_dt = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modUser", DbType:="NVarChar(255)")> _
+    <System.Runtime.Serialization.DataMember(Order:=9)> _
+    Public Property modUser() As String
+        Get
+            Return Me._modUser
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._modUser, value) = False) Then
+                Me._modUser = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_modDT", DbType:="DateTime")> _
+    <System.Runtime.Serialization.DataMember(Order:=10)> _
+    Public Property modDT() As System.Nullable(Of Date)
+        Get
+            Return Me._modDT
+        End Get
+        Set(ByVal value As System.Nullable(Of Date))
+            If (Me._modDT.Equals(value) = False) Then
+                Me._modDT = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_DefaultContentForBox", DbType:="Int")> _
+    <System.Runtime.Serialization.DataMember(Order:=11)> _
+    Public Property DefaultContentForBox() As System.Nullable(Of Integer)
+        Get
+            Return Me._DefaultContentForBox
+        End Get
+        Set(ByVal value As System.Nullable(Of Integer))
+            If (Me._DefaultContentForBox.Equals(value) = False) Then
+                Me._DefaultContentForBox = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_box_relative_url", DbType:="NVarChar(1024)")> _
+    <System.Runtime.Serialization.DataMember(Order:=12)> _
+    Public Property box_relative_url() As String
+        Get
+            Return Me._box_relative_url
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._box_relative_url, value) = False) Then
+                Me._box_relative_url = value
+            End If
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Row type for sp_content_delivery. Columns are matched to properties by name.
+''' </summary>
+<System.Runtime.Serialization.DataContractAttribute()> _
+Public Class sp_content_deliveryResult
+
+    Private _content_id As Integer
+
+    Private _content_text As String
+
+    Private _path_original As String
+
+    Private _path_new As String
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=1)> _
+    Public Property content_id() As Integer
+        Get
+            Return Me._content_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._content_id = value) _
+                        = False) Then
+                Me._content_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_text", DbType:="NVarChar(MAX)")> _
+    <System.Runtime.Serialization.DataMember(Order:=2)> _
+    Public Property content_text() As String
+        Get
+            Return Me._content_text
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._content_text, value) = False) Then
+                Me._content_text = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_path_original", DbType:="NVarChar(2048)")> _
+    <System.Runtime.Serialization.DataMember(Order:=3)> _
+    Public Property path_original() As String
+        Get
+            Return Me._path_original
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._path_original, value) = False) Then
+                Me._path_original = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_path_new", DbType:="NVarChar(2048)")> _
+    <System.Runtime.Serialization.DataMember(Order:=4)> _
+    Public Property path_new() As String
+        Get
+            Return Me._path_new
+        End Get
+        Set(ByVal value As String)
+            If (String.Equals(Me._path_new, value) = False) Then
+                Me._path_new = value
+            End If
+        End Set
+    End Property
+End Class
+
+''' <summary>
+''' Row type for sp_content_expire. Columns are matched to properties by name.
+''' </summary>
+<System.Runtime.Serialization.DataContractAttribute()> _
+Public Class sp_content_expireResult
+
+    Private _content_id As Integer
+
+    Private _box_id As Integer
+
+    Private _expire_dt As System.Nullable(Of Date)
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_content_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=1)> _
+    Public Property content_id() As Integer
+        Get
+            Return Me._content_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._content_id = value) _
+                        = False) Then
+                Me._content_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_box_id", DbType:="Int NOT NULL")> _
+    <System.Runtime.Serialization.DataMember(Order:=2)> _
+    Public Property box_id() As Integer
+        Get
+            Return Me._box_id
+        End Get
+        Set(ByVal value As Integer)
+            If ((Me._box_id = value) _
+                        = False) Then
+                Me._box_id = value
+            End If
+        End Set
+    End Property
+
+    <Global.System.Data.Linq.Mapping.ColumnAttribute(Storage:="_expire_dt", DbType:="DateTime")> _
+    <System.Runtime.Serialization.DataMember(Order:=3)> _
+    Public Property expire_dt() As System.Nullable(Of Date)
+        Get
+            Return Me._expire_dt
+        End Get
+        Set(ByVal value As System.Nullable(Of Date))
+            If (Me._expire_dt.Equals(value) = False) Then
+                Me._expire_dt = value
             End If
         End Set
     End Property
