@@ -1,6 +1,6 @@
 Imports System.Web.Profile
 
-Class Controls_Messanger
+Public Class Controls_Messanger
     Inherits System.Web.UI.UserControl
 
     ''' <summary>Hidden Field with a result of message processing</summary>

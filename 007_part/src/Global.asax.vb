@@ -15,8 +15,13 @@ Namespace ASP
         End Sub
 
         Private Shared Sub ExpireContent(ByVal state As Object)
+            ' An exception on a timer thread would end the whole application, so it is only reported.
             Dim err_msg As String = ""
-            If BXMCSDBLayer.PI.ContentExpired(err_msg) Is Nothing Then Console.Error.WriteLine(err_msg)
+            Try
+                If BXMCSDBLayer.PI.ContentExpired(err_msg) Is Nothing Then Console.Error.WriteLine(err_msg)
+            Catch ex As Exception
+                Console.Error.WriteLine(ex.Message)
+            End Try
         End Sub
     End Class
 End Namespace

@@ -497,6 +497,37 @@ Partial Public Class Controls_UserAccount
         End If
     End Sub                           'lnkSetPWD_Click
 
+    Private Sub BuildSiteList()
+        '= lists every site, checked with the rights of the account being edited (none for a new one)
+        rptSite.Visible = False
+        ltNoSiteRecords.Text = "No sites found."
+        Dim _sites As List(Of sp_site_selectResult) = BXMCSDBLayer.PI.GetSite(Nothing, Nothing, Nothing, ControlError)
+        If _sites Is Nothing Then
+            RaiseEvent LogError(ControlError)
+            Exit Sub
+        End If
+        Dim _sitelist As New List(Of SiteNameList)
+        For Each _site As sp_site_selectResult In _sites
+            If _sitelist.Exists(Function(x) x.site_id = _site.site_id) Then Continue For
+            Dim _item As New SiteNameList With {.site_id = _site.site_id, .site_name = _site.site_name}
+            '= rights of the edited account on this site, if it has any
+            Dim _rights As sp_site_selectResult = _sites.Find(Function(x) x.site_id = _site.site_id AndAlso AccountID.HasValue AndAlso x.account_id = AccountID)
+            If _rights IsNot Nothing Then
+                _item.isSite = True
+                _item.isPublisher = _rights.isPublisher
+                _item.isDeployer = _rights.isDeployer
+                _item.isSiteAdmin = _rights.isSiteAdmin
+            End If
+            _sitelist.Add(_item)
+        Next
+        If _sitelist.Count = 0 Then Exit Sub
+        _sitelist.Sort(New UtilityLibrary.GenericComparer(Of SiteNameList)("site_name", SortDirection.Ascending))
+        ltNoSiteRecords.Text = ""
+        rptSite.Visible = True
+        rptSite.DataSource = _sitelist
+        rptSite.DataBind()
+    End Sub                           'BuildSiteList
+
     Protected Sub isShowActiveOnly_CheckedChanged(sender As Object, e As EventArgs) Handles isShowActiveOnly.CheckedChanged
         LoadAccounts(isShowActiveOnly.Checked)
     End Sub

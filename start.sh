@@ -1,0 +1,66 @@
+#!/bin/bash
+# Starts what the program needs on this machine: MariaDB (loading database/bxcms.sql when the bxcms
+# database is missing) and the sites behind nginx + fastcgi-mono-server4 (they stand in for IIS):
+#   admin site  http://127.0.0.1:8080/   (BXCMS_PORT moves all ports; BXCMS_RUN the run folder)
+# Builds first when the build is missing. ./stop.sh ends what this started.
+set -e
+cd "$(dirname "$0")"
+ROOT=$(pwd)
+RUN=${BXCMS_RUN:-/tmp/bxcms}
+PORT=${BXCMS_PORT:-8080}
+export MONO_IOMAP=all
+
+[ -f 011_part/src/bin/BXCMS.dll ] || ./build.sh
+
+if ! mysqladmin ping >/dev/null 2>&1; then
+  service mariadb start >/dev/null
+fi
+mysql -e "use bxcms" 2>/dev/null || mysql < database/bxcms.sql
+
+mkdir -p "$RUN"
+[ -f "$RUN/nginx.pid" ] && "$ROOT/stop.sh"
+
+# site NAME PORT CONFIG: lays out the web application with CONFIG as its web.config and serves it
+# with fastcgi-mono-server4 on PORT+1000.
+site() {
+  local dir="$RUN/$1"
+  mkdir -p "$dir/bin" "$dir/Controls" "$dir/cms" "$dir/BXCMS_ContentFolder" "$dir/IMAGESTORE"
+  cp -r 011_part/src/bin/. "$dir/bin/"
+  for part in 001 002 003 005 008 009 010 011 013 014 015 016; do
+    cp ${part}_*/src/*.aspx ${part}_*/src/*.Master ${part}_*/src/*.asax ${part}_*/src/*.svc "$dir/" 2>/dev/null || true
+    cp ${part}_*/src/*.ascx "$dir/Controls/" 2>/dev/null || true
+  done
+  cp 012_part/src/*.aspx "$dir/cms/" 2>/dev/null || true
+  ln -sfn BXCMS_ContentFolder "$dir/bxcms_contentfolder"
+  sed -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@ADMIN@#http://127.0.0.1:$PORT/#g" "config/$3" > "$dir/web.config"
+  fastcgi-mono-server4 --applications=/:"$dir" --socket=tcp:127.0.0.1:$(($2 + 1000)) > "$RUN/$1.log" 2>&1 &
+  echo $! > "$RUN/$1.pid"
+  SERVERS="$SERVERS
+  server { listen 127.0.0.1:$2; root $dir; index default.aspx;
+    location / { fastcgi_pass 127.0.0.1:$(($2 + 1000)); include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO \"\"; fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name; } }"
+}
+
+SERVERS=""
+site admin $PORT admin.web.config
+
+cat > "$RUN/nginx.conf" <<NGINX
+pid $RUN/nginx.pid;
+error_log $RUN/nginx-error.log;
+events { worker_connections 256; }
+http {
+  access_log off;
+  client_max_body_size 50m;
+  client_body_temp_path $RUN/tmp-body; fastcgi_temp_path $RUN/tmp-fastcgi;
+  proxy_temp_path $RUN/tmp-proxy; uwsgi_temp_path $RUN/tmp-uwsgi; scgi_temp_path $RUN/tmp-scgi;
+  $SERVERS
+}
+NGINX
+nginx -c "$RUN/nginx.conf" -p "$RUN"
+
+# The first request compiles the markup; wait until the admin site answers.
+for i in $(seq 1 90); do
+  if curl -sf -o /dev/null -m 60 "http://127.0.0.1:$PORT/login.aspx"; then break; fi
+  sleep 2
+done
+echo "admin site: http://127.0.0.1:$PORT/"
