@@ -1,7 +1,10 @@
 #!/bin/bash
 # Starts what the program needs on this machine: MariaDB (loading database/bxcms.sql when the bxcms
 # database is missing) and the sites behind nginx + fastcgi-mono-server4 (they stand in for IIS):
-#   admin site  http://127.0.0.1:8080/   (BXCMS_PORT moves all ports; BXCMS_RUN the run folder)
+#   admin site                                        http://127.0.0.1:8080/ (svcms at /cms.svc)
+#   preview content service (isDeploy=0, isLocalDB=1)  http://127.0.0.1:8081/
+#   production content service (isDeploy=1, isLocalDB=0, asks svcms)  http://127.0.0.1:8082/
+# BXCMS_PORT moves all ports, BXCMS_RUN the run folder (no upper-case letters in its path).
 # Builds first when the build is missing. ./stop.sh ends what this started.
 set -e
 cd "$(dirname "$0")"
@@ -20,19 +23,22 @@ mysql -e "use bxcms" 2>/dev/null || mysql < database/bxcms.sql
 mkdir -p "$RUN"
 [ -f "$RUN/nginx.pid" ] && "$ROOT/stop.sh"
 
-# site NAME PORT CONFIG: lays out the web application with CONFIG as its web.config and serves it
-# with fastcgi-mono-server4 on PORT+1000.
+# site NAME PORT CONFIG [ISDEPLOY ISLOCALDB]: lays out the web application with CONFIG as its
+# web.config (the admin site, or with ISDEPLOY a content service) and serves it with
+# fastcgi-mono-server4 on PORT+1000.
 site() {
   local dir="$RUN/$1"
   mkdir -p "$dir/bin" "$dir/Controls" "$dir/cms" "$dir/BXCMS_ContentFolder" "$dir/IMAGESTORE"
   cp -r 011_part/src/bin/. "$dir/bin/"
-  for part in 001 002 003 005 008 009 010 011 013 014 015 016; do
+  [ -n "$4" ] && cp 012_part/src/service/default.aspx "$dir/"
+  [ -n "$4" ] || for part in 001 002 003 005 008 009 010 011 013 014 015 016; do
     cp ${part}_*/src/*.aspx ${part}_*/src/*.Master ${part}_*/src/*.asax ${part}_*/src/*.svc "$dir/" 2>/dev/null || true
     cp ${part}_*/src/*.ascx "$dir/Controls/" 2>/dev/null || true
   done
   cp 012_part/src/*.aspx "$dir/cms/" 2>/dev/null || true
   ln -sfn BXCMS_ContentFolder "$dir/bxcms_contentfolder"
-  sed -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@ADMIN@#http://127.0.0.1:$PORT/#g" "config/$3" > "$dir/web.config"
+  sed -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@ADMIN@#http://127.0.0.1:$PORT/#g" \
+    -e "s#@ISDEPLOY@#$4#g" -e "s#@ISLOCALDB@#$5#g" "config/$3" > "$dir/web.config"
   fastcgi-mono-server4 --applications=/:"$dir" --socket=tcp:127.0.0.1:$(($2 + 1000)) > "$RUN/$1.log" 2>&1 &
   echo $! > "$RUN/$1.pid"
   SERVERS="$SERVERS
@@ -43,6 +49,8 @@ site() {
 
 SERVERS=""
 site admin $PORT admin.web.config
+site preview $((PORT + 1)) service.web.config 0 1
+site production $((PORT + 2)) service.web.config 1 0
 
 cat > "$RUN/nginx.conf" <<NGINX
 pid $RUN/nginx.pid;

@@ -6,7 +6,7 @@ Imports System.Security.Cryptography
 
 Public Class CMS
 
-    Private Shared _key16 As String = "YOUR-24-CHAR-SECRET-KEY!"
+    Private Shared _key16 As String = "PLACEHOLDER_KEY_REPLACE_ME"
 
     Public Shared Function GetContent(box_id As Integer, Optional cache_expire As Double = 1) As String
         Dim cacheName As String = "TBCMS_Content_" & box_id.ToString()
