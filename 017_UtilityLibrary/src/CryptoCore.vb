@@ -50,8 +50,8 @@ Public Class CryptoCore
             des.IV = s_ASCII.GetBytes(Right(_key16, 8))
             Dim encStream As CryptoStream = New CryptoStream(m_stream_original_value, des.CreateDecryptor(),
                                                              CryptoStreamMode.Read)
-            Dim decWriter As StreamWriter = New StreamWriter(m_stream_decrypted_value)
-            Dim decReader As StreamReader = New StreamReader(encStream)
+            Dim decWriter As StreamWriter = New StreamWriter(m_stream_decrypted_value, New UnicodeEncoding(False, False))
+            Dim decReader As StreamReader = New StreamReader(encStream, s_unicode)
             decWriter.Write(decReader.ReadToEnd())
             decWriter.Flush()
             encStream.Clear()
