@@ -140,7 +140,7 @@ Partial Class Controls_ftbc
             Dim filesRelativePath As String = (Request.ApplicationPath & "/BXCMS_ContentFolder").Replace("//", "/")
 
             ' get remaining content folder path
-            Dim contentPath As String = path.Substring(masterContentFolder.Length - 1)
+            Dim contentPath As String = path.Substring(masterContentFolder.Length)
             If Not contentPath = path Then
                 ' A lone backslash means the requested path is the content folder itself, so its
                 ' root virtual path is returned.
