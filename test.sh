@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 ./build.sh || exit 1
 curl -sf -o /dev/null -m 30 "${BXCMS_ADMIN_URL:-http://127.0.0.1:8080/}login.aspx" || ./start.sh || exit 1
 cd tests
-mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe bin/Tests.dll "$@" | tee /tmp/bxcms-tests.log
+mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe bin/Tests.dll -noshadow "$@" | tee /tmp/bxcms-tests.log
 rc=${PIPESTATUS[0]}
 total=$(grep -o "Total: [0-9]*" /tmp/bxcms-tests.log | awk '{s+=$2} END {print s+0}')
 bad=$(grep -oE "(Errors|Failed): [0-9]*" /tmp/bxcms-tests.log | awk '{s+=$2} END {print s+0}')

@@ -2,6 +2,10 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
 
+' The tests share one database and the started sites (the admin's site settings, the cached
+' content), so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Sends the requests a browser sends to a Web Forms page: GET, then full postbacks of the last
 ''' page's form with its hidden fields, current input values and the event target or button.
