@@ -19,17 +19,17 @@ Public Class Controls_Messanger
     ''' <summary>
     ''' CSS Style for hidden message area
     ''' </summary>
-    Private Const _div_style_none As String = "width:1008px; border: 1px solid maroon; display: none; padding: 2px; width:1004px;"
+    Private Const _div_style_none As String = "border: 1px solid maroon; display: none; padding: 2px; width:1004px;"
 
     ''' <summary>
     ''' CSS Style for Error message
     ''' </summary>
-    Private Const _div_style_block_error As String = "width:1008px; border: 1px solid maroon; display: block; padding:2px;  width:1004px; background-color:#FFFFB9; "
+    Private Const _div_style_block_error As String = "border: 1px solid maroon; display: block; padding:2px;  width:1004px; background-color:#FFFFB9; "
 
     ''' <summary>
     ''' CSS Style for Success message
     ''' </summary>
-    Private Const _div_style_block_success As String = "width:1008px; border: 1px solid maroon; display: block; padding:2px;  width:1002px;"
+    Private Const _div_style_block_success As String = "border: 1px solid maroon; display: block; padding:2px;  width:1002px;"
 
 
     ''' <summary>
