@@ -614,7 +614,7 @@ Public Class Controls_CMS
             End If
 
             If Me.ContentID Is Nothing Then
-                Dim NewPath As String = Me.ftbc1.ImageGalleryPath.Replace("\" & SiteUtility.AccountName, "\" & save_content_id.ToString)
+                Dim NewPath As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Me.ftbc1.ImageGalleryPath), save_content_id.ToString)
                 If SiteUtility.MoveFiles(Me.ftbc1.ImageGalleryPath, NewPath, Me.ControlError) = False Then
                     RaiseEvent LogError(Me.ControlError)
                     Return False
