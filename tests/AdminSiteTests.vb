@@ -45,7 +45,7 @@ Public Class AdminSiteTests
     End Function
 
     ''' <summary>The admin site's folder in the run folder of start.sh.</summary>
-    Shared ReadOnly AdminDir As String = IO.Path.Combine(If(Environment.GetEnvironmentVariable("BXCMS_RUN"), "/tmp/bxcms"), "admin") & "/"
+    Friend Shared ReadOnly AdminDir As String = IO.Path.Combine(If(Environment.GetEnvironmentVariable("BXCMS_RUN"), "/tmp/bxcms"), "admin") & "/"
 
     ''' <summary>Writes the admin site's web.config; the site restarts on the change.</summary>
     Shared Sub WriteConfig(text As String)
@@ -146,24 +146,6 @@ Public Class AdminSiteTests
     End Sub
 
     <Fact>
-    Public Sub MissingConnectionStringShowsErrorPage()
-        Dim original As String = IO.File.ReadAllText(AdminDir & "web.config")
-        Dim b As New Browser()
-        Try
-            WriteConfig(Regex.Replace(original, "<add name=""BXCMS""[^>]*/>", ""))
-            b.Get("login.aspx")
-            Assert.Equal("/ErrorPage.aspx", b.Url.AbsolutePath)
-            Assert.Contains("<p>The BXCMS connection string is missing in web.config</p>", b.Html)
-        Finally
-            WriteConfig(original)
-        End Try
-        b.Get("ErrorPage.aspx?error=" & Uri.EscapeDataString("<b>x</b>"))
-        Assert.Contains("<p>&lt;b&gt;x&lt;/b&gt;</p>", b.Html)
-        b.Get("login.aspx")
-        Assert.Equal("/login.aspx", b.Url.AbsolutePath)
-    End Sub
-
-    <Fact>
     Public Sub SignInRefusesWrongPasswordAndInactiveAccount()
         Assert.Contains("Error: Invalid Credentials", SignIn("admin", "wrong").Html)
         Dim b As Browser = SignInAdmin(), uid As String = Unique("u")
@@ -199,14 +181,6 @@ Public Class AdminSiteTests
         Assert.True(-1 < a AndAlso a < i AndAlso i < c) ' by name, the inactive one too
         SaveNewAccount(b, none, "secret1")
         Assert.Contains("You have no sites to manage", SignIn(none, "secret1").Html)
-    End Sub
-
-    <Fact>
-    Public Sub DashboardRecordsSiteSettingsOnFirstLoad()
-        Query("DELETE FROM sitesettings")
-        WriteConfig(IO.File.ReadAllText(AdminDir & "web.config"))
-        SignInAdmin()
-        Assert.Equal(AdminDir, Query("SELECT physical_path FROM sitesettings WHERE app_path = '/'"))
     End Sub
 
     ' ---------------------------------------------------------------- change password
@@ -435,4 +409,45 @@ Public Class AdminSiteTests
         Click(b, "lnk_svc_prev_content")
         Assert.Equal("Error: No content containers are currently set up for this site.", Message(b))
     End Sub
+End Class
+
+' The tests that make the admin site restart (by writing its web.config). They run before all
+' others (RestartsFirst): under Mono, the admin process can crash when it restarts after svcms has
+' served a call.
+<Collection("Admin restarts")>
+Public Class AdminRestartTests
+    <Fact>
+    Public Sub MissingConnectionStringShowsErrorPage()
+        Dim original As String = IO.File.ReadAllText(AdminSiteTests.AdminDir & "web.config")
+        Dim b As New Browser()
+        Try
+            AdminSiteTests.WriteConfig(Regex.Replace(original, "<add name=""BXCMS""[^>]*/>", ""))
+            b.Get("login.aspx")
+            Assert.Equal("/ErrorPage.aspx", b.Url.AbsolutePath)
+            Assert.Contains("<p>The BXCMS connection string is missing in web.config</p>", b.Html)
+        Finally
+            AdminSiteTests.WriteConfig(original)
+        End Try
+        b.Get("ErrorPage.aspx?error=" & Uri.EscapeDataString("<b>x</b>"))
+        Assert.Contains("<p>&lt;b&gt;x&lt;/b&gt;</p>", b.Html)
+        b.Get("login.aspx")
+        Assert.Equal("/login.aspx", b.Url.AbsolutePath)
+    End Sub
+
+
+    <Fact>
+    Public Sub DashboardRecordsSiteSettingsOnFirstLoad()
+        AdminSiteTests.Query("DELETE FROM sitesettings")
+        AdminSiteTests.WriteConfig(IO.File.ReadAllText(AdminSiteTests.AdminDir & "web.config"))
+        AdminSiteTests.SignInAdmin()
+        Assert.Equal(AdminSiteTests.AdminDir, AdminSiteTests.Query("SELECT physical_path FROM sitesettings WHERE app_path = '/'"))
+    End Sub
+End Class
+
+Public Class RestartsFirst
+    Implements ITestCollectionOrderer
+
+    Public Function OrderTestCollections(collections As IEnumerable(Of Abstractions.ITestCollection)) As IEnumerable(Of Abstractions.ITestCollection) Implements ITestCollectionOrderer.OrderTestCollections
+        Return collections.OrderBy(Function(c) If(c.DisplayName = "Admin restarts", 0, 1))
+    End Function
 End Class

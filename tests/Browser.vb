@@ -5,6 +5,7 @@ Imports System.Text.RegularExpressions
 ' The tests share one database and the started sites (the admin's site settings, the cached
 ' content), so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+<Assembly: TestCollectionOrderer("Tests.RestartsFirst", "Tests")>
 
 ''' <summary>
 ''' Sends the requests a browser sends to a Web Forms page: GET, then full postbacks of the last
