@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
 Imports BXMCSDBLayer
+Imports Tests.AdminSiteTests
 
 ' Tests of the CMS screens of the admin site (Controls/CMS.ascx with ActionHistory and ftbc inside,
 ' ftb.imagegallery.aspx) over HTTP, as a browser posts them; they need the started sites (start.sh).
@@ -13,39 +14,6 @@ End Class
 <Collection("CMS screens")>
 Public Class CmsTests
     Shared ReadOnly Png As Byte() = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8DwHwAFBQIAX8jx0gAAAABJRU5ErkJggg==")
-
-    Shared Function Unique(prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Shared Function SignIn(Optional uid As String = "admin", Optional pwd As String = "admin123") As Browser
-        Dim b As New Browser()
-        b.Get("login.aspx")
-        Press(b, "btLogin", Fields(b, "account_username", uid, "account_pwd", pwd))
-        Return b
-    End Function
-
-    ''' <summary>Control ids and values, in turns, as the posted names.</summary>
-    Shared Function Fields(b As Browser, ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            d(b.NameOf_(pairs(i))) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
-    Shared Sub Click(b As Browser, id As String, Optional f As Dictionary(Of String, String) = Nothing)
-        b.Post(b.NameOf_(id), f)
-    End Sub
-
-    Shared Sub Press(b As Browser, id As String, Optional f As Dictionary(Of String, String) = Nothing)
-        b.Post(b.NameOf_(id), f, True)
-    End Sub
-
-    Shared Function Message(b As Browser) As String
-        Dim m As Match = Regex.Match(b.Html, "dvMessangerGlobal""[^>]*>(.*?)</div>", RegexOptions.Singleline)
-        Return WebUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "<[^>]+>", "")).Trim()
-    End Function
 
     Shared Function HasButton(b As Browser, id As String, Optional text As String = "") As Boolean
         Return Regex.IsMatch(b.Html, "type=""submit"" name=""[^""]*\$" & id & """ value=""" & text)
@@ -99,7 +67,7 @@ Public Class CmsTests
 
     ''' <summary>A new site opened in the CMS, with one container opened on its items.</summary>
     Shared Function OpenNewBox(Optional size As String = "100000") As Browser
-        Dim b As Browser = SignIn()
+        Dim b As Browser = SignInAdmin()
         OpenCms(b, NewSite(b, False, size))
         NewBox(b, "Box")
         ClickInRow(b, "Box", "lnkSelectBox")
@@ -172,7 +140,7 @@ Public Class CmsTests
 
     <Fact>
     Public Sub ContainersAreListedAddedEditedAndReloaded()
-        Dim b As Browser = SignIn()
+        Dim b As Browser = SignInAdmin()
         OpenCms(b, NewSite(b, True))
         Assert.Contains("No content containers found for selected site", b.Html)
         Dim msg As String = NewBox(b, "Box A")
@@ -191,7 +159,7 @@ Public Class CmsTests
 
     <Fact>
     Public Sub ContainerNeedsNameAndUrlStartingWithSlash()
-        Dim b As Browser = SignIn()
+        Dim b As Browser = SignInAdmin()
         OpenCms(b, NewSite(b))
         Assert.Equal("Error: Please fill out all fields marked by asterisk", NewBox(b, "", "/"))
         Press(b, "btUpdateBox", Fields(b, "box_name", "Box", "box_relative_url", "page.aspx"))
@@ -371,7 +339,7 @@ Public Class CmsTests
 
     <Fact>
     Public Sub ButtonsFollowTheAccountsRights()
-        Dim b As Browser = SignIn(), site As String = NewSite(b), err As String = "", pwd As String = "secret1"
+        Dim b As Browser = SignInAdmin(), site As String = NewSite(b), err As String = "", pwd As String = "secret1"
         Dim site_id As Integer = PI.GetSite(Nothing, Nothing, Nothing, err).First(Function(s) s.site_name = site).site_id
         Dim publisher As String = Unique("p"), deployer As String = Unique("d")
         For Each a In {publisher & "^1^0^0", deployer & "^0^1^1"}

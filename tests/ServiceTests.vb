@@ -28,17 +28,10 @@ Friend NotInheritable Class Sites
         Return WebUtility.UrlEncode(CryptoCore.Encrypt(name, "", Nothing))
     End Function
 
-    Shared Function SignIn() As Browser
-        Dim b As New Browser()
-        b.Get("login.aspx")
-        b.Post(b.NameOf_("btLogin"), New Dictionary(Of String, String) From {{b.NameOf_("account_username"), "admin"}, {b.NameOf_("account_pwd"), "admin123"}}, True)
-        Return b
-    End Function
-
     Shared Function Site() As sp_site_selectResult
         If _site Is Nothing Then _site = FindSite()
         If _site Is Nothing Then
-            Dim b = SignIn()
+            Dim b = AdminSiteTests.SignInAdmin()
             b.Post(b.NameOf_("lnkNewSite"))
             b.Post(b.NameOf_("btUpdate"), New Dictionary(Of String, String) From {{b.NameOf_("site_name"), Unique("example")},
                 {b.NameOf_("site_url_prev"), PreviewSite.TrimEnd("/"c)}, {b.NameOf_("site_url_prod"), ProductionSite.TrimEnd("/"c)},
@@ -146,7 +139,7 @@ Public Class ServiceTests
         SetText(p.item, "<p>changed</p>")
         Assert.Equal(cached, Content(PreviewService, p.box))
 
-        Dim b = SignIn()
+        Dim b = AdminSiteTests.SignInAdmin()
         b.Post(b.LinkTarget(Site().site_name))
         b.Post(b.NameOf_("lnkProceed"))
         b.Post(Regex.Match(b.Html, "name=""([^""]*\$)box_id"" value=""" & p.box & """").Groups(1).Value & "lnkSelectBox")
@@ -162,7 +155,7 @@ Public Class ServiceTests
         Dim p = Publish(Unique("<p>") & "</p>", 6, 10)
         Content(PreviewService, p.box) : Content(ProductionService, p.box)
         SetText(p.item, "<p>new</p>")
-        Dim b = SignIn()
+        Dim b = AdminSiteTests.SignInAdmin()
         b.Post(b.LinkTarget(Site().site_name))
         b.Post(b.NameOf_("WebSite1$lnkEdit"))
         For Each link In {"lnk_svc_prev_content", "lnk_svc_prod_content"}
