@@ -343,3 +343,14 @@ Public Class MailerTests
         Assert.NotEqual("", err)
     End Sub
 End Class
+
+Public Class MyX509ValidatorTests
+    ' A self-signed certificate (CN=test): no trusted chain leads to it.
+    Const SelfSigned As String = "MIIBdzCCASGgAwIBAgIUd74jmO2ckPrXZkeQchMYS6ZkZbMwDQYJKoZIhvcNAQELBQAwDzENMAsGA1UEAwwEdGVzdDAgFw0yNjEyMTUyMTEwMTBaGA8yMTI2MTEyMTIxMTAxMFowDzENMAsGA1UEAwwEdGVzdDBcMA0GCSqGSIb3DQEBAQUAA0sAMEgCQQCcRpMYCtVRNNFMdM7KCXO8M+fyYyRBeRnJS2s6KypxV3i3S7K+hhzvVZ1zT+uZV7D7ibuUqEWMDj0z6ia3TCjxAgMBAAGjUzBRMB0GA1UdDgQWBBQ/VdeZXswsMeEu28T+qGhHr9eHozAfBgNVHSMEGDAWgBQ/VdeZXswsMeEu28T+qGhHr9eHozAPBgNVHRMBAf8EBTADAQH/MA0GCSqGSIb3DQEBCwUAA0EAM+VDN5x9VFrUiQp6ky0ZG8DU2xlsvtVB/5LkwGP0QaxWQk8ejk7Qf0whhYwrzd6Xiz7qVmkwlFao7PntvK8Sqw=="
+
+    <Fact>
+    Public Sub RefusesACertificateWithoutATrustedChain()
+        Dim cert As New Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(SelfSigned))
+        Assert.ThrowsAny(Of Exception)(Sub() Call New MyX509Validator().Validate(cert))
+    End Sub
+End Class
