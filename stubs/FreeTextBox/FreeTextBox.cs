@@ -58,9 +58,9 @@ namespace FreeTextBoxControls
 
         protected override void RenderContents(HtmlTextWriter writer)
         {
-            // A browser drops the first line break of a textarea, so one is written before the text.
-            writer.WriteLine();
-            writer.Write(HttpUtility.HtmlEncode(Text));
+            // A browser drops the first line break of a textarea, so one is written before the text;
+            // straight to the inner writer, which adds no indentation to the text.
+            writer.InnerWriter.Write("\n" + HttpUtility.HtmlEncode(Text));
         }
 
         protected override void Render(HtmlTextWriter writer)
