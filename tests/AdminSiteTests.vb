@@ -364,6 +364,10 @@ Public Class AdminSiteTests
         EditSite(b, s)
         Click(b, "lnk_site_url_prev")
         Assert.Equal("Success! URL " & Browser.AdminUrl & "login.aspx?prev=" & s & " is OK", Message(b))
+        Click(b, "lnk_site_svc_prev")
+        Assert.Equal("Success! URL " & ServiceUrl(1).TrimEnd("/"c) & " is OK", Message(b))
+        Click(b, "lnk_site_svc_prod")
+        Assert.Equal("Success! URL " & ServiceUrl(2).TrimEnd("/"c) & " is OK", Message(b))
     End Sub
 
     <Fact>

@@ -146,7 +146,7 @@ Public Class CmsTests
         Dim msg As String = NewBox(b, "Box A")
         Assert.Contains("Content container has been saved. Warning! Production URL is inaccessible for this container.", msg)
         Assert.DoesNotContain("Preview URL", msg)
-        Assert.Contains("Service for preview site: URL is inaccessible", msg)
+        Assert.DoesNotContain("Service for", msg)
         Assert.Equal({"Box A", "/", "Yes", "0", "0", "0", "admin"}, Cells(b, "Box A").Skip(1).Take(7))
         ClickInRow(b, "Box A", "lnkEdit")
         Assert.Equal("Box A", Field(b, "box_name"))
@@ -430,12 +430,19 @@ Public Class CmsTests
 
     <Fact>
     Public Sub ExpiredItemIsNeitherPublishedNorDeployed()
-        Dim b As Browser = OpenNewBox()
+        ' on the example customer site, so that the services and the customer page hold the item
+        Dim b As Browser = SignInAdmin(), box As String = Unique("box"), text As String = Unique("<p>") & "</p>"
+        OpenCms(b, Sites.Site().site_name)
+        NewBox(b, box, "/default.aspx")
+        ClickInRow(b, box, "lnkSelectBox")
         Click(b, "lnkNewContent")
-        Press(b, "btPublish", Fields(b, "content_desc", "one", "ftb", "<p>text</p>", "expire_dt", Date.Now.AddSeconds(15).ToString("yyyy-MM-dd HH:mm:ss")))
+        Press(b, "btPublish", Fields(b, "content_desc", "one", "ftb", text, "expire_dt", Date.Now.AddSeconds(30).ToString("yyyy-MM-dd HH:mm:ss")))
         Press(b, "btDeploy")
         Click(b, "lnkCloseContent")
         Assert.Equal({"Yes", "Yes"}, Cells(b, "one").Skip(3).Take(2))
+        Dim id As Object = Query("SELECT box_id FROM contentbox WHERE box_name = '" & box & "'")
+        Dim pages = {$"{Sites.PreviewService}cms/?rtype=cms&box_id={id}", $"{Sites.PreviewSite}default.aspx?box_id={id}"}
+        Assert.All(pages, Sub(p) Assert.Contains(text, Sites.Text(p)))
         ' The admin site's timer runs the expiry once a minute.
         For i As Integer = 1 To 24
             If Cells(b, "one")(3) = "No" Then Exit For
@@ -443,5 +450,11 @@ Public Class CmsTests
             Click(b, "lnkReloadContentItems")
         Next
         Assert.Equal({"No", "No"}, Cells(b, "one").Skip(3).Take(2))
+        ' the timer clears the container on the services right after, with no clear by hand
+        For i As Integer = 1 To 10
+            If Not pages.Any(Function(p) Sites.Text(p).Contains(text)) Then Exit For
+            Threading.Thread.Sleep(1000)
+        Next
+        Assert.All(pages, Sub(p) Assert.DoesNotContain(text, Sites.Text(p)))
     End Sub
 End Class

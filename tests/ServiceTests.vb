@@ -178,6 +178,26 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ProductionServesConcurrentRequests()
+        Dim boxes = Enumerable.Range(0, 8).Select(Function(i) PublishImage(6, 10).box).ToArray()
+        Assert.Equal("OK", Text($"{ProductionService}?match=*&pwd={Token}"))
+        Dim requests As New List(Of (url As String, box As Integer))
+        For Each box As Integer In boxes
+            Assert.Equal("OK", Text($"{ProductionService}cms/?rtype=clear&box_id={box}&pwd={Token}"))
+            requests.Add(($"{ProductionService}cms/?rtype=cms&box_id={box}", box))
+            requests.Add((Regex.Match(Delivered(ProductionService, box), "src=""([^""]*)""").Groups(1).Value, 0))
+        Next
+        ServicePointManager.FindServicePoint(New Uri(ProductionService)).ConnectionLimit = requests.Count
+        Using client As New HttpClient()
+            Dim answers = Threading.Tasks.Task.WhenAll(requests.Select(Function(r) client.GetAsync(r.url))).Result
+            For i As Integer = 0 To requests.Count - 1
+                Assert.Equal(HttpStatusCode.OK, answers(i).StatusCode)
+                If requests(i).box > 0 Then Assert.StartsWith($"<p>{requests(i).box}</p><img src=", answers(i).Content.ReadAsStringAsync().Result)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SvcmsAnswersIcmsClient()
         Dim box = PublishImage(6).box
         Dim client As New sv_cms.IcmsClient(New BasicHttpBinding With {.MaxReceivedMessageSize = 10000000}, New EndpointAddress(Browser.AdminUrl & "cms.svc"))
@@ -209,7 +229,10 @@ Public Class ServiceTests
     Public Sub RootPageErrors()
         Assert.Equal("Error: missing token parameter", Text(PreviewService & "?match=*"))
         Assert.Equal("Access denied", Text($"{PreviewService}?match=*&pwd={WrongToken}"))
-        For Each refused In {"", $"?file={RunFolder}/admin/web.config", "?file=/usr/lib/system/x.png"}
+        Dim bare = Fetch(PreviewService)
+        Assert.Equal(HttpStatusCode.OK, bare.StatusCode)
+        Assert.Equal("", bare.Content.ReadAsStringAsync().Result)
+        For Each refused In {$"?file={RunFolder}/admin/web.config", "?file=/usr/lib/system/x.png"}
             Dim r = Fetch(PreviewService & refused)
             Assert.Equal(HttpStatusCode.NotFound, r.StatusCode)
             Assert.Equal("", r.Content.ReadAsStringAsync().Result)

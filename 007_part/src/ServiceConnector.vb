@@ -1,7 +1,7 @@
 Imports Microsoft.VisualBasic
 
 Public Class ServiceConnector
-    Private Shared sv_cms As sv_cms.IcmsClient = Nothing
+    <ThreadStatic> Private Shared sv_cms As sv_cms.IcmsClient = Nothing
     Private Shared _connection_error As String = Nothing
     Public Shared Function ConnectServiceCMS() As sv_cms.IcmsClient
         Try

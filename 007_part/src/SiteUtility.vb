@@ -211,7 +211,7 @@ Public Class SiteUtility
             End If
 
             pwd = CryptoCore.Encrypt(pwd, msg, Nothing) 'msg should be empty, i.e. no error
-            service_url += "&pwd=" + HttpContext.Current.Server.UrlEncode(pwd)
+            service_url += "&pwd=" + HttpUtility.UrlEncode(pwd)
 
             Dim req As HttpWebRequest = DirectCast(WebRequest.Create(service_url), HttpWebRequest)
 

@@ -4,7 +4,7 @@ Imports UtilityLibrary
 ''' <summary>
 ''' Root page of a content service: serves the files that delivered content points at
 ''' (?file=PATH[&amp;bxcmsoverwrite=true][&amp;width=W][&amp;height=H]) and clears the image store
-''' (?match=TEXT&amp;pwd=TOKEN, "*" meaning every file).
+''' (?match=TEXT&amp;pwd=TOKEN, "*" meaning every file). A bare request answers 200 with no body.
 ''' </summary>
 Public Class service_Default
     Inherits System.Web.UI.Page
@@ -38,7 +38,7 @@ Public Class service_Default
                 Response.ContentType = mime
                 Response.BinaryWrite(buffer)
             End If
-        Else
+        ElseIf file IsNot Nothing Then
             Response.StatusCode = 404
         End If
         Response.End()
