@@ -91,6 +91,4 @@ for i in $(seq 1 90); do
   sleep 2
 done
 for p in 1 2 3 4; do curl -s -o /dev/null -m 120 "http://127.0.0.1:$((PORT + p))/" || true; done
-# Mono opens svcms's host on its first call; calls that arrive together before that can hang.
-curl -s -o /dev/null -m 60 "http://127.0.0.1:$PORT/cms.svc" || true
 echo "admin site: http://127.0.0.1:$PORT/ (services :$((PORT + 1)) :$((PORT + 2)), example sites :$((PORT + 3)) :$((PORT + 4)))"

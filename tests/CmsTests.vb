@@ -436,7 +436,8 @@ Public Class CmsTests
         NewBox(b, box, "/default.aspx")
         ClickInRow(b, box, "lnkSelectBox")
         Click(b, "lnkNewContent")
-        Press(b, "btPublish", Fields(b, "content_desc", "one", "ftb", text, "expire_dt", Date.Now.AddSeconds(30).ToString("yyyy-MM-dd HH:mm:ss")))
+        ' the editor keeps an expiry's hour and minute: a whole minute, 30 to 90 seconds ahead
+        Press(b, "btPublish", Fields(b, "content_desc", "one", "ftb", text, "expire_dt", Date.Now.AddSeconds(90).ToString("yyyy-MM-dd HH:mm:00")))
         Press(b, "btDeploy")
         Click(b, "lnkCloseContent")
         Assert.Equal({"Yes", "Yes"}, Cells(b, "one").Skip(3).Take(2))
@@ -444,7 +445,7 @@ Public Class CmsTests
         Dim pages = {$"{Sites.PreviewService}cms/?rtype=cms&box_id={id}", $"{Sites.PreviewSite}default.aspx?box_id={id}"}
         Assert.All(pages, Sub(p) Assert.Contains(text, Sites.Text(p)))
         ' The admin site's timer runs the expiry once a minute.
-        For i As Integer = 1 To 24
+        For i As Integer = 1 To 36
             If Cells(b, "one")(3) = "No" Then Exit For
             Threading.Thread.Sleep(5000)
             Click(b, "lnkReloadContentItems")

@@ -180,6 +180,8 @@ Public Class ServiceTests
     <Fact>
     Public Sub ProductionServesConcurrentRequests()
         Dim boxes = Enumerable.Range(0, 8).Select(Function(i) PublishImage(6, 10).box).ToArray()
+        ' one call first: under Mono, calls that reach svcms together before its host is open can hang
+        Content(ProductionService, boxes(0))
         Assert.Equal("OK", Text($"{ProductionService}?match=*&pwd={Token}"))
         Dim requests As New List(Of (url As String, box As Integer))
         For Each box As Integer In boxes
