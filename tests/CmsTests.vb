@@ -433,7 +433,7 @@ Public Class CmsTests
         ' on the example customer site, so that the services and the customer page hold the item
         Dim b As Browser = SignInAdmin(), box As String = Unique("box"), text As String = Unique("<p>") & "</p>"
         OpenCms(b, Sites.Site().site_name)
-        NewBox(b, box, "/default.aspx")
+        Assert.EndsWith("Content container has been saved.", NewBox(b, box, "/default.aspx"))
         ClickInRow(b, box, "lnkSelectBox")
         Click(b, "lnkNewContent")
         ' the editor keeps an expiry's hour and minute: a whole minute, 30 to 90 seconds ahead
