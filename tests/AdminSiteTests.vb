@@ -179,6 +179,9 @@ Public Class AdminSiteTests
         b.Get("default.aspx")
         Dim a As Integer = b.Html.IndexOf(">" & s & "a<"), i As Integer = b.Html.IndexOf(">" & s & "b<"), c As Integer = b.Html.IndexOf(">" & s & "c<")
         Assert.True(-1 < a AndAlso a < i AndAlso i < c) ' by name, the inactive one too
+        SaveNewSite(b, s & "<i>d</i>")
+        b.Get("default.aspx")
+        Assert.Contains(">" & s & "&lt;i&gt;d&lt;/i&gt;<", b.Html)
         SaveNewAccount(b, none, "secret1")
         Assert.Contains("You have no sites to manage", SignIn(none, "secret1").Html)
     End Sub

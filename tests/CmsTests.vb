@@ -158,6 +158,24 @@ Public Class CmsTests
     End Sub
 
     <Fact>
+    Public Sub MarkupInNamesIsShownAsText()
+        Dim b As Browser = SignInAdmin()
+        OpenCms(b, NewSite(b))
+        NewBox(b, "<b>Box</b>", "/a'b.aspx")
+        Assert.Equal({"<b>Box</b>", "/a'b.aspx"}, Cells(b, "&lt;b&gt;Box&lt;/b&gt;").Skip(1).Take(2).Select(AddressOf WebUtility.HtmlDecode))
+        ClickInRow(b, "&lt;b&gt;Box&lt;/b&gt;", "lnkEdit")
+        Assert.Contains("Editing container box ID", b.Html)
+        Assert.DoesNotContain("<b>Box</b>", b.Html)
+        Click(b, "lnkCloseCointentBox")
+        ClickInRow(b, "&lt;b&gt;Box&lt;/b&gt;", "lnkSelectBox")
+        NewItem(b, "<i>item</i>")
+        Assert.Contains("/a&#39;b.aspx'>Content's container on preview site", b.Html)
+        Assert.DoesNotContain("/a'b.aspx", b.Html)
+        Click(b, "lnkCloseContent")
+        Assert.Contains(">&lt;i&gt;item&lt;/i&gt;</td>", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub ContainerNeedsNameAndUrlStartingWithSlash()
         Dim b As Browser = SignInAdmin()
         OpenCms(b, NewSite(b))

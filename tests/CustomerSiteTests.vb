@@ -41,6 +41,7 @@ Public Class CustomerSiteTests
     Public Sub DecryptReadsCryptoCoreToken()
         Dim err As String = ""
         Assert.Equal("bxcms-service-token", BXCMSCLIENT.CMS.Decrypt(CryptoCore.Encrypt("bxcms-service-token", err, Nothing)))
+        Assert.Equal("jeton-héllo", BXCMSCLIENT.CMS.Decrypt(CryptoCore.Encrypt("jeton-héllo", err, Nothing)))
     End Sub
 
     <Fact>

@@ -117,6 +117,13 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub TextBeforeTheTagsMayHoldAGreaterThanSign()
+        Dim p = PublishImage(6)
+        SetText(p.item, $"<p>1 > 0</p><img src=""/BXCMS_ContentFolder/{p.box}/pic.png"" width=""50"" height=""25"" />")
+        Assert.Equal(Delivered(PreviewService, p.box).Replace($"<p>{p.box}</p>", "<p>1 > 0</p>"), Content(PreviewService, p.box))
+    End Sub
+
+    <Fact>
     Public Sub ProductionDeliversDeployedItemThroughSvcms()
         Dim box = PublishImage(6, 10).box
         Assert.Equal(Delivered(ProductionService, box), Content(ProductionService, box))

@@ -1,7 +1,6 @@
 Imports System.Drawing
 Imports System.Globalization
 Imports System.IO
-Imports System.Reflection
 Imports System.Threading
 Imports System.Web.UI.WebControls
 Imports UtilityLibrary
@@ -27,6 +26,7 @@ Public Class CommonUtilityTests
     Public Sub RefusesBadEmailsAndFileNames()
         Assert.False(CommonUtility.isEmail("a@b"))
         Assert.False(CommonUtility.isEmail("plain.example.com"))
+        Assert.False(CommonUtility.isEmail("my name a@b.com"))
         For Each s In {"", "a b.png", "a/b.png", "a\b.png", "a:b"}
             Assert.False(CommonUtility.isFileName(s), s)
         Next
@@ -79,17 +79,14 @@ Public Class CryptoCoreTests
 
     <Fact>
     Public Sub AWrongKeyDoesNotGiveThePlainText()
-        ' An explicit key replaces the shared one for every later call, so the shared key is put back.
-        Dim field = GetType(CryptoCore).GetField("_key16", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim saved = field.GetValue(Nothing)
-        Try
-            Dim err As String = ""
-            Dim cipher = CryptoCore.Encrypt("secret", err, "0123456789abcdefABCDEFGH")
-            Assert.NotEqual("secret", CryptoCore.Decrypt(cipher, err, "fedcba9876543210HGFEDCBA"))
-            Assert.Equal("secret", CryptoCore.Decrypt(cipher, err, "0123456789abcdefABCDEFGH"))
-        Finally
-            field.SetValue(Nothing, saved)
-        End Try
+        Dim err As String = ""
+        Dim shared_cipher = CryptoCore.Encrypt("secret", err)
+        Dim cipher = CryptoCore.Encrypt("secret", err, "0123456789abcdefABCDEFGH")
+        Assert.NotEqual("secret", CryptoCore.Decrypt(cipher, err, "fedcba9876543210HGFEDCBA"))
+        Assert.Equal("secret", CryptoCore.Decrypt(cipher, err, "0123456789abcdefABCDEFGH"))
+        ' a passed key is for that call only
+        Assert.Equal(shared_cipher, CryptoCore.Encrypt("secret", err))
+        Assert.Equal("secret", CryptoCore.Decrypt(shared_cipher, err))
     End Sub
 
     <Fact>
@@ -111,6 +108,9 @@ Public Class GenericComparerTests
         Assert.Equal({"a", "b", "c"}, items.Select(Function(i) i.Text))
         items.Sort(New GenericComparer(Of ListItem)("Text", SortDirection.Descending))
         Assert.Equal({"c", "b", "a"}, items.Select(Function(i) i.Text))
+        Dim sites As New List(Of BXCMSObjectUtility.SiteNameList) From {New BXCMSObjectUtility.SiteNameList, New BXCMSObjectUtility.SiteNameList With {.site_name = "b"}}
+        sites.Sort(New GenericComparer(Of BXCMSObjectUtility.SiteNameList)("site_name", SortDirection.Ascending))
+        Assert.Equal({Nothing, "b"}, sites.Select(Function(i) i.site_name))
     End Sub
 End Class
 
@@ -157,6 +157,8 @@ Public Class StreamGaloreTests
         Assert.True(StreamGalore.isValidImage("a.bmp", Bytes("42 4D"), err, s))
         Assert.False(StreamGalore.isValidImage("a.png", Bytes("47 49 46 38"), err, s))
         Assert.False(StreamGalore.isValidImage("a.png.txt", Bytes("89 50 4E 47"), err, s))
+        Assert.True(StreamGalore.isValidImageExtension("a.PNG"))
+        Assert.False(StreamGalore.isValidImageExtension("a.png.aspx"))
     End Sub
 
     <Fact>
@@ -245,6 +247,14 @@ Public Class WebHelperTests
     End Function
 
     Private Shared ReadOnly Data As New List(Of ListItem) From {New ListItem("one", "1"), New ListItem("two", "2"), New ListItem("three", "3")}
+
+    <Fact>
+    Public Sub SendHTTPRequestGivesTheStatusEachTime()
+        Dim err As String = ""
+        For i As Integer = 1 To 3
+            Assert.Equal(200, WebHelper.SendHTTPRequest(Browser.AdminUrl & "login.aspx", err))
+        Next
+    End Sub
 
     <Fact>
     Public Sub BindsAListWithADefaultEntry()

@@ -43,7 +43,7 @@ Public Class SiteMaster
             If Not Validator.ValidateInstallation(sError) Then
                 ' Response.Redirect ends the request here, so the rest of this handler does not
                 ' run after a failed check.
-                Response.Redirect("ErrorPage.aspx?error=" & sError)
+                Response.Redirect("ErrorPage.aspx?error=" & Server.UrlEncode(sError))
                 Exit Sub
             End If
             ltWelcome.Text = ""

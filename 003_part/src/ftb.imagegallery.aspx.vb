@@ -31,7 +31,7 @@ Public Class ftb_imagegallery
             'max image size can be overridden by supplying a querystring
             'to the ftb.imagegallery.aspx url, eg. /ftb.imagegallery.aspx?mfs=100000
             If (Request.QueryString("mfs") IsNot Nothing) Then
-                If (IsNumeric(Request.QueryString("mfs"))) Then
+                If (Int32.TryParse(Request.QueryString("mfs"), Nothing)) Then
                     ftb1.MaxFileSize = Int32.Parse(Request.QueryString("mfs"))
                 End If
             End If

@@ -81,8 +81,8 @@ Public Class CMS
 
             Dim cse As New CryptoStream(memoOriginal, TDes.CreateDecryptor(), CryptoStreamMode.Read)
 
-            Dim sw As New StreamWriter(memoEncryptionStream)
-            Dim sr As New StreamReader(cse)
+            Dim sw As New StreamWriter(memoEncryptionStream, New UnicodeEncoding(False, False))
+            Dim sr As New StreamReader(cse, unicode)
 
             sw.Write(sr.ReadToEnd())
             sw.Flush()

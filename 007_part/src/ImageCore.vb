@@ -124,8 +124,11 @@ Public Class ImageCore
                         err_msg = ServiceConnector.ConnectionError
                         Return Nothing
                     End If
-                    buffer = service.GetByteArray(file_full_name, err_msg)
-                    ServiceConnector.CloseService()
+                    Try
+                        buffer = service.GetByteArray(file_full_name, err_msg)
+                    Finally
+                        ServiceConnector.CloseService()
+                    End Try
                 Else
 
                     buffer = StreamGalore.GetByteArray(file_full_name, err_msg)

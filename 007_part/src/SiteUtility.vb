@@ -249,7 +249,7 @@ Public Class SiteUtility
             service_url += "/"
         End If
 
-        service_url = service_url + "cms/?rtype=clear&box_id=" + box_id.ToString() + "&box_url=" + box_url
+        service_url = service_url + "cms/?rtype=clear&box_id=" + box_id.ToString() + "&box_url=" + HttpUtility.UrlEncode(box_url)
 
         Return GetServiceResponse(service_url, msg)
 

@@ -525,7 +525,7 @@ Public Class Controls_CMS
             Me.ltContentHeader.Text &= "Status: published to preview - " & IIf(Me.isContentPublished, "Yes", "No") & "; deployed - " & IIf(Me.isContentDeployed, "Yes", "No") & ". "
             Me.ltContentHeader.Text &= IIf(CBool(Me.isContentDefault), "Default content for this container.", IIf(CBool(.DefaultContentForBox = 0), "", "Another item is default for this container - ID=" & .DefaultContentForBox.ToString))
 
-            Me.ltContentHeader.Text &= "<br /><a target='_blank' href='" & Me.site_url_prev.NavigateUrl & .box_relative_url & "'>Content's container on preview site</a>&nbsp;&nbsp;&nbsp;<a target='_blank' href='" & Me.site_url_prod.NavigateUrl & .box_relative_url & "'>Content's container on production site</a>"
+            Me.ltContentHeader.Text &= "<br /><a target='_blank' href='" & Server.HtmlEncode(Me.site_url_prev.NavigateUrl & .box_relative_url) & "'>Content's container on preview site</a>&nbsp;&nbsp;&nbsp;<a target='_blank' href='" & Server.HtmlEncode(Me.site_url_prod.NavigateUrl & .box_relative_url) & "'>Content's container on production site</a>"
 
             Me.btDefault.Text = "save as default"
             Me.btDefault.CssClass = "button"
@@ -851,7 +851,7 @@ Public Class Controls_CMS
                 With CType(e.Item.DataItem, sp_content_selectResult)
                     CType(e.Item.FindControl("content_id"), HiddenField).Value = .content_id.ToString
                     CType(e.Item.FindControl("ContentID"), Literal).Text = .content_id.ToString
-                    CType(e.Item.FindControl("content_name"), Literal).Text = .content_desc
+                    CType(e.Item.FindControl("content_name"), Literal).Text = Server.HtmlEncode(.content_desc)
                     Dim isDefault As String = "No"
                     If .isDefault Then isDefault = "Yes"
                     CType(e.Item.FindControl("isDefault"), Literal).Text = isDefault
@@ -1063,7 +1063,7 @@ Public Class Controls_CMS
                         Me.btActivateBox.CssClass = "button_green"
                     End If
 
-                    Me.ltContentBoxHeader.Text = "Editing container box ID " & Me.BoxID.ToString & " " & .box_name & "."
+                    Me.ltContentBoxHeader.Text = "Editing container box ID " & Me.BoxID.ToString & " " & Server.HtmlEncode(.box_name) & "."
                     If .PreviewContentCount Or .DeployedContentCount > 0 Then
                         Me.ltContentBoxHeader.Text &= "<br />If this container is deactivated, all associated content items will be un-published, un-deployed and lose default status."
                     End If
@@ -1124,8 +1124,8 @@ Public Class Controls_CMS
                 With CType(e.Item.DataItem, sp_contentbox_selectResult)
                     CType(e.Item.FindControl("box_id"), HiddenField).Value = .box_id.ToString
                     CType(e.Item.FindControl("ltBoxID"), Literal).Text = .box_id.ToString
-                    CType(e.Item.FindControl("box_name"), Literal).Text = .box_name
-                    CType(e.Item.FindControl("box_relative_url"), Literal).Text = .box_relative_url
+                    CType(e.Item.FindControl("box_name"), Literal).Text = Server.HtmlEncode(.box_name)
+                    CType(e.Item.FindControl("box_relative_url"), Literal).Text = Server.HtmlEncode(.box_relative_url)
 
                     Dim isActive As String = "Yes"
                     If .isActive = False Then isActive = "No"

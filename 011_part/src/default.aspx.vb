@@ -57,7 +57,7 @@ Partial Public Class _Default
 
 
             Catch ex As Exception
-                Messanger1.DisplayError(ex.Message & "<br />" & ex.StackTrace)
+                Messanger1.DisplayError(ex.Message)
             End Try
         End If
 
@@ -133,7 +133,7 @@ Partial Public Class _Default
             rpt.DataSource = newList
             rpt.DataBind()
         Catch ex As Exception
-            Messanger1.DisplayError(ex.Message & "<br />" & ex.StackTrace)
+            Messanger1.DisplayError(ex.Message)
         End Try
 
 
@@ -193,11 +193,11 @@ Partial Public Class _Default
                 hd.Value = dr.site_id.ToString()
 
                 Dim l As LinkButton = e.Item.FindControl("site_name")
-                l.Text = dr.site_name
+                l.Text = Server.HtmlEncode(dr.site_name)
             End If
 
         Catch ex As Exception
-            Messanger1.DisplayError(ex.Message & "<br />" & ex.StackTrace)
+            Messanger1.DisplayError(ex.Message)
         End Try
 
     End Sub
@@ -218,7 +218,7 @@ Partial Public Class _Default
             End If
 
         Catch ex As Exception
-            Messanger1.DisplayError(ex.Message & "<br />" & ex.StackTrace)
+            Messanger1.DisplayError(ex.Message)
         End Try
 
     End Sub

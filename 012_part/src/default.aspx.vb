@@ -46,10 +46,11 @@ Public Class cms_Default
         Else
             Dim strBox_id As String = Request.QueryString("box_id")
 
-            If Not IsNumeric(strBox_id) Then
+            If Not Integer.TryParse(strBox_id, Nothing) Then
                 doExecuteContent("Error: invalid parameters")
                 Response.End()
             Else
+                strBox_id = Integer.Parse(strBox_id).ToString()
                 Dim pwd As String = Request.QueryString("pwd")
 
                 Select Case Request.QueryString("rtype").ToLower()
@@ -132,9 +133,12 @@ Public Class cms_Default
                     Exit Sub
                 End If
 
-                Dim cms_content_results As sp_content_deliveryResult() = ics.DeliverContent(box_id, intIsDeploy, messageText)
-
-                ServiceConnector.CloseService()
+                Dim cms_content_results As sp_content_deliveryResult() = Nothing
+                Try
+                    cms_content_results = ics.DeliverContent(box_id, intIsDeploy, messageText)
+                Finally
+                    ServiceConnector.CloseService()
+                End Try
 
                 If cms_content_results Is Nothing Then
                     Logger.LogEntry(messageText)
@@ -176,8 +180,8 @@ Public Class cms_Default
                         Dim isTerminatedSlash As String = ""
                         Dim c As String = ""
 
-                        While InStr(content, "<") > 0 And InStr(content, ">") > 0
-                            mytext1 = Mid(content, InStr(content, "<"), InStr(content, ">") - InStr(content, "<") + 1)
+                        While InStr(content, "<") > 0 And InStr(InStr(content, "<") + 1, content, ">") > 0
+                            mytext1 = Mid(content, InStr(content, "<"), InStr(InStr(content, "<"), content, ">") - InStr(content, "<") + 1)
                             myteks = Mid(content, 1, InStr(content, "<") - 1)
                             indexText = 0
 
@@ -295,6 +299,7 @@ Public Class cms_Default
                         content = ikenyaKucing & myTag
                     Catch ex As Exception
                         Logger.LogEntry(ex.Message & vbCrLf & ex.StackTrace)
+                        content = item.content_text
                     End Try
                 End If
 

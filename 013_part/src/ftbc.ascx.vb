@@ -28,7 +28,7 @@ Partial Class Controls_ftbc
 
     Property Width As Integer
         Get
-            Return Convert.ToInt32(ftb.Width)
+            Return CInt(ftb.Width.Value)
         End Get
         Set(value As Integer)
             ftb.Width = Unit.Pixel(value)
@@ -37,7 +37,7 @@ Partial Class Controls_ftbc
 
     Property Height As Integer
         Get
-            Return Convert.ToInt32(ftb.Height)
+            Return CInt(ftb.Height.Value)
         End Get
         Set(value As Integer)
             ftb.Height = Unit.Pixel(value)

@@ -33,7 +33,7 @@ Public Class CommonUtility
         Return True
     End Function
     Public Shared Function isEmail(ByVal s As String) As Boolean
-        Dim r As New System.Text.RegularExpressions.Regex("\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*")
+        Dim r As New System.Text.RegularExpressions.Regex("^\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$")
         Dim m As System.Text.RegularExpressions.Match = r.Match(s)
         Return m.Success
     End Function

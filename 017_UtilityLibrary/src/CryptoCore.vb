@@ -9,8 +9,8 @@ Public Class CryptoCore
 
     Public Shared Function Encrypt(ByVal strPlainText As String, ByRef err_msg As String, Optional ByVal key16 As String = Nothing) As String
         Try
-            If key16 IsNot Nothing Then
-                _key16 = key16
+            If key16 Is Nothing Then
+                key16 = _key16
             End If
             Dim des As TripleDESCryptoServiceProvider = New TripleDESCryptoServiceProvider()
             Dim s_unicode As UnicodeEncoding = New UnicodeEncoding()
@@ -19,8 +19,8 @@ Public Class CryptoCore
             ' Write the encrypted value to the stream.
             Dim m_stream_encrypted_value As MemoryStream = New MemoryStream()
             ' Set the private key and the vector.
-            des.Key = s_ASCII.GetBytes(Left(_key16, 16))
-            des.IV = s_ASCII.GetBytes(Right(_key16, 8))
+            des.Key = s_ASCII.GetBytes(Left(key16, 16))
+            des.IV = s_ASCII.GetBytes(Right(key16, 8))
             Dim encStream As CryptoStream = New CryptoStream(m_stream_encrypted_value, des.CreateEncryptor(),
                                                              CryptoStreamMode.Write)
             encStream.Write(byt_Value, 0, byt_Value.Length)
@@ -34,8 +34,8 @@ Public Class CryptoCore
 
     Public Shared Function Decrypt(ByVal strCipherText As String, ByRef err_msg As String, Optional ByVal key16 As String = Nothing) As String
         Try
-            If key16 IsNot Nothing Then
-                _key16 = key16
+            If key16 Is Nothing Then
+                key16 = _key16
             End If
             Dim des As TripleDESCryptoServiceProvider = New TripleDESCryptoServiceProvider()
             Dim s_unicode As UnicodeEncoding = New UnicodeEncoding()
@@ -46,8 +46,8 @@ Public Class CryptoCore
             Dim m_stream_decrypted_value As MemoryStream = New MemoryStream()
             ' Read the value from the stream.
             Dim m_stream_original_value As MemoryStream = New MemoryStream(byt_Decrypted_Value)
-            des.Key = s_ASCII.GetBytes(Left(_key16, 16))
-            des.IV = s_ASCII.GetBytes(Right(_key16, 8))
+            des.Key = s_ASCII.GetBytes(Left(key16, 16))
+            des.IV = s_ASCII.GetBytes(Right(key16, 8))
             Dim encStream As CryptoStream = New CryptoStream(m_stream_original_value, des.CreateDecryptor(),
                                                              CryptoStreamMode.Read)
             Dim decWriter As StreamWriter = New StreamWriter(m_stream_decrypted_value, New UnicodeEncoding(False, False))

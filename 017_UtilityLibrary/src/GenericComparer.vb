@@ -25,9 +25,9 @@ Public Class GenericComparer(Of T)
         Dim obj2 As IComparable = CType(propertyInfo.GetValue(y, Nothing), IComparable)
 
         If (SortDirection = System.Web.UI.WebControls.SortDirection.Ascending) Then
-            Return obj1.CompareTo(obj2)
+            Return System.Collections.Comparer.Default.Compare(obj1, obj2)
         Else
-            Return obj2.CompareTo(obj1)
+            Return System.Collections.Comparer.Default.Compare(obj2, obj1)
         End If
     End Function
 End Class

@@ -12,8 +12,9 @@ Public Class Mailer
             If (stream Is Nothing = False) Then
                 mail_item.Attachments.Add(New System.Net.Mail.Attachment(stream, file_name))
             End If
-            Dim SmtpMail As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
-            SmtpMail.Send(mail_item)
+            Using SmtpMail As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient()
+                SmtpMail.Send(mail_item)
+            End Using
             Return True
         Catch ex As Exception
             err_msg = ex.Message

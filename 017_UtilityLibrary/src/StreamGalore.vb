@@ -26,32 +26,28 @@ Public Class StreamGalore
     Public Shared Function CopyLargeFile(ByVal fl As IO.FileInfo, ByVal file_name As String, ByRef err_msg As String) As Boolean
         Try
 
-            Dim FileStream As System.IO.FileStream
-            Dim NewFileStream As System.IO.FileStream
             Dim ByteArr() As Byte
 
 
             ' A missing source is not an error: nothing is written and True is returned.
             If fl.Exists Then
-                FileStream = fl.OpenRead
-                NewFileStream = New System.IO.FileStream(file_name, System.IO.FileMode.Create)
-                ' The whole file is held in one buffer sized to its length. Above 65536 bytes it
-                ' is copied one byte per call.
-                ReDim ByteArr(FileStream.Length - 1)
+                Using FileStream As System.IO.FileStream = fl.OpenRead, NewFileStream As New System.IO.FileStream(file_name, System.IO.FileMode.Create)
+                    ' The whole file is held in one buffer sized to its length. Above 65536 bytes it
+                    ' is copied one byte per call.
+                    ReDim ByteArr(FileStream.Length - 1)
 
-                If FileStream.Length > 65536 Then
-                    Dim i As Integer
-                    For i = 0 To ByteArr.Length - 1
-                        FileStream.Read(ByteArr, i, 1)
-                        NewFileStream.Write(ByteArr, i, 1)
-                    Next
-                Else
-                    FileStream.Read(ByteArr, 0, FileStream.Length)
-                    NewFileStream.Write(ByteArr, 0, ByteArr.Length)
-                End If
+                    If FileStream.Length > 65536 Then
+                        Dim i As Integer
+                        For i = 0 To ByteArr.Length - 1
+                            FileStream.Read(ByteArr, i, 1)
+                            NewFileStream.Write(ByteArr, i, 1)
+                        Next
+                    Else
+                        FileStream.Read(ByteArr, 0, FileStream.Length)
+                        NewFileStream.Write(ByteArr, 0, ByteArr.Length)
+                    End If
 
-                FileStream.Close()
-                NewFileStream.Close()
+                End Using
                 Return True
             End If
 
@@ -64,21 +60,20 @@ Public Class StreamGalore
     Public Shared Function GetByteArray(ByVal file_path As String, ByRef err_msg As String) As Byte()
         Try
             Dim fl As New FileInfo(file_path)
-            Dim strm As Stream = fl.OpenRead
-            Dim buffer(strm.Length - 1) As Byte
+            Using strm As Stream = fl.OpenRead
+                Dim buffer(strm.Length - 1) As Byte
 
-            If buffer.Length > 65536 Then
-                Dim i As Integer
-                For i = 0 To buffer.Length - 1
-                    strm.Read(buffer, i, 1)
-                Next
-            Else
-                strm.Read(buffer, 0, strm.Length)
-            End If
+                If buffer.Length > 65536 Then
+                    Dim i As Integer
+                    For i = 0 To buffer.Length - 1
+                        strm.Read(buffer, i, 1)
+                    Next
+                Else
+                    strm.Read(buffer, 0, strm.Length)
+                End If
 
-            strm.Close()
-
-            Return buffer
+                Return buffer
+            End Using
         Catch ex As Exception
             err_msg = ex.Message
             Return Nothing
@@ -86,16 +81,16 @@ Public Class StreamGalore
     End Function
     Public Shared Function SaveFileFromByteArray(ByVal file_path As String, ByVal buffer() As Byte, ByRef err_msg As String) As Boolean
         Try
-            Dim strm As New FileStream(file_path, FileMode.Create)
-            If buffer.Length > 65536 Then
-                Dim i As Integer
-                For i = 0 To buffer.Length - 1
-                    strm.Write(buffer, i, 1)
-                Next
-            Else
-                strm.Write(buffer, 0, buffer.Length)
-            End If
-            strm.Close()
+            Using strm As New FileStream(file_path, FileMode.Create)
+                If buffer.Length > 65536 Then
+                    Dim i As Integer
+                    For i = 0 To buffer.Length - 1
+                        strm.Write(buffer, i, 1)
+                    Next
+                Else
+                    strm.Write(buffer, 0, buffer.Length)
+                End If
+            End Using
             Return True
 
         Catch ex As Exception
@@ -112,16 +107,16 @@ Public Class StreamGalore
             Dim finfo As New DirectoryInfo(file_folder)
             If Not finfo.Exists Then finfo.Create()
 
-            Dim strm As New FileStream(file_path, FileMode.Create)
-            If buffer.Length > 65536 Then
-                Dim i As Integer
-                For i = 0 To buffer.Length - 1
-                    strm.Write(buffer, i, 1)
-                Next
-            Else
-                strm.Write(buffer, 0, buffer.Length)
-            End If
-            strm.Close()
+            Using strm As New FileStream(file_path, FileMode.Create)
+                If buffer.Length > 65536 Then
+                    Dim i As Integer
+                    For i = 0 To buffer.Length - 1
+                        strm.Write(buffer, i, 1)
+                    Next
+                Else
+                    strm.Write(buffer, 0, buffer.Length)
+                End If
+            End Using
             Return True
 
         Catch ex As Exception
@@ -135,22 +130,20 @@ Public Class StreamGalore
             If Not finfo.Exists Then finfo.Create()
 
             Dim fileinfo As New FileInfo(src)
-            Dim strm As Stream = fileinfo.OpenRead
-            Dim new_strm As New FileStream(dest, FileMode.Create)
-            Dim buffer(strm.Length - 1) As Byte
+            Using strm As Stream = fileinfo.OpenRead, new_strm As New FileStream(dest, FileMode.Create)
+                Dim buffer(strm.Length - 1) As Byte
 
-            If strm.Length > 65536 Then
-                Dim i As Integer
-                For i = 0 To buffer.Length - 1
-                    strm.Read(buffer, i, 1)
-                    new_strm.Write(buffer, i, 1)
-                Next
-            Else
-                strm.Read(buffer, 0, strm.Length)
-                new_strm.Write(buffer, 0, buffer.Length)
-            End If
-            strm.Close()
-            new_strm.Close()
+                If strm.Length > 65536 Then
+                    Dim i As Integer
+                    For i = 0 To buffer.Length - 1
+                        strm.Read(buffer, i, 1)
+                        new_strm.Write(buffer, i, 1)
+                    Next
+                Else
+                    strm.Read(buffer, 0, strm.Length)
+                    new_strm.Write(buffer, 0, buffer.Length)
+                End If
+            End Using
             Return True
         Catch ex As Exception
             err_msg = ex.Message
@@ -401,6 +394,7 @@ Public Class StreamGalore
             memstream.Read(merge_buffer, 0, memstream.Length)
             memstream.Close()
 
+            br.Dispose()
             g.Dispose()
             b.Dispose()
             img.Dispose()
@@ -448,20 +442,19 @@ Public Class StreamGalore
     End Function
 
     ''' <summary>
-    ''' This matches a listed extension anywhere in the name, not only at the end, so "a.jpg.txt"
-    ''' returns True.
+    ''' This matches a listed extension at the end of the name, so "a.jpg.txt" returns False.
     ''' </summary>
     Public Shared Function isValidImageExtension(ByVal file_name As String) As Boolean
         If Not file_name.Contains(".") Then Return False
 
-        If file_name.ToLower.Contains(".gif") Or _
-            file_name.ToLower.Contains(".tif") Or _
-            file_name.ToLower.Contains(".tiff") Or _
-            file_name.ToLower.Contains(".jpg") Or _
-            file_name.ToLower.Contains(".jpeg") Or _
-            file_name.ToLower.Contains(".jpe") Or _
-            file_name.ToLower.Contains(".png") Or _
-            file_name.ToLower.Contains(".bmp") Then
+        If file_name.ToLower.EndsWith(".gif") Or _
+            file_name.ToLower.EndsWith(".tif") Or _
+            file_name.ToLower.EndsWith(".tiff") Or _
+            file_name.ToLower.EndsWith(".jpg") Or _
+            file_name.ToLower.EndsWith(".jpeg") Or _
+            file_name.ToLower.EndsWith(".jpe") Or _
+            file_name.ToLower.EndsWith(".png") Or _
+            file_name.ToLower.EndsWith(".bmp") Then
 
             Return True
         Else

@@ -98,9 +98,9 @@ Public Class WebHelper
         Dim rqst As HttpRequest = pg.Request
 
         If rqst.IsSecureConnection = False Then
-            AppHomeUrl = "http://" & rqst.Url.Host & rqst.ApplicationPath & "/"
+            AppHomeUrl = "http://" & rqst.Url.Authority & rqst.ApplicationPath.TrimEnd("/"c) & "/"
         Else
-            AppHomeUrl = "https://" & rqst.Url.Host & rqst.ApplicationPath & "/"
+            AppHomeUrl = "https://" & rqst.Url.Authority & rqst.ApplicationPath.TrimEnd("/"c) & "/"
         End If
     End Function
 
@@ -134,6 +134,7 @@ Public Class WebHelper
             resp = rqst.GetResponse
             err_msg = resp.StatusDescription
             http_result = resp.StatusCode
+            resp.Close()
         Catch ex As Exception
             err_msg = ex.Message
             http_result = -1
