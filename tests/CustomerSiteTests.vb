@@ -35,6 +35,9 @@ Public Class CustomerSiteTests
         Assert.Equal(text, Page(PreviewSite, p.box))
         Assert.Equal("OK", Clear(p.box, PreviewSite & "default.aspx"))
         Assert.Equal("<p>new</p>", Page(PreviewSite, p.box))
+        SetText(p.item, "<p>newer</p>")
+        Assert.Equal("OK", Clear(p.box, PreviewSite & "default.aspx?lang=en"))
+        Assert.Equal("<p>newer</p>", Page(PreviewSite, p.box))
     End Sub
 
     <Fact>

@@ -73,7 +73,7 @@ Public Class cms_Default
                             Me.Application.Item("bxcms_" & intIsDeploy.ToString() & "_box_id_" & strBox_id) = Nothing
 
                             If Not Request.QueryString("box_url") Is Nothing And Request.QueryString("box_url") <> "" Then
-                                Dim server_url As String = Request.QueryString("box_url") & "?pwd=" & Server.UrlEncode(pwd) & "&box_id=" & strBox_id
+                                Dim server_url As String = Request.QueryString("box_url") & IIf(Request.QueryString("box_url").Contains("?"), "&", "?") & "pwd=" & Server.UrlEncode(pwd) & "&box_id=" & strBox_id
 
                                 If Not (CacheCleaner.ClearClientCache(server_url, messageText)) Then
                                     doExecuteContent(messageText)
