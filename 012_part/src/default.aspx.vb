@@ -153,150 +153,135 @@ Public Class cms_Default
             If listLocalResult.Count() = 0 Then
                 doExecuteContent("")
                 Response.End()
-                'exit from the functio
             Else
                 Dim item As sp_content_deliveryResult = listLocalResult(0)
-                Dim path_original_lower As String = ""
-                Dim path_new_lower As String = ""
-
                 content = item.content_text
-                path_original_lower = item.path_original
-                path_new_lower = item.path_new
+                Dim path_original_lower As String = item.path_original.ToLower()
+                Dim path_new_lower As String = item.path_new.ToLower()
 
-                path_original_lower = path_original_lower.ToLower()
-                path_new_lower = path_new_lower.ToLower()
-
-                Dim myTag As String = ""
-                Dim hasTag As Boolean = False
-                hasTag = (content.ToLower().Contains(path_original_lower) And (content.ToLower().Contains("<img ") Or content.ToLower().Contains("<a ")) And content.Contains(">"))
+                Dim textAfterTags As String = ""
+                Dim hasTag As Boolean = (content.ToLower().Contains(path_original_lower) And (content.ToLower().Contains("<img ") Or content.ToLower().Contains("<a ")) And content.Contains(">"))
 
                 If hasTag Then
                     Try
-                        Dim myteks As String = ""
-                        Dim mytext1 As String = ""
-                        Dim indexText As Integer = 0
-                        Dim myIndex As Integer = 0
-                        Dim ikenyaKucing As String = ""
+                        Dim textBeforeTag As String = ""
+                        Dim tag As String = ""
+                        Dim i As Integer = 0
+                        Dim rewritten As String = ""
                         Dim isTerminatedSlash As String = ""
-                        Dim c As String = ""
+                        Dim attribute As String = ""
 
                         While InStr(content, "<") > 0 And InStr(InStr(content, "<") + 1, content, ">") > 0
-                            mytext1 = Mid(content, InStr(content, "<"), InStr(InStr(content, "<"), content, ">") - InStr(content, "<") + 1)
-                            myteks = Mid(content, 1, InStr(content, "<") - 1)
-                            indexText = 0
-
-                            If content.Length > (myteks.Length + mytext1.Length) Then
-                                indexText = 1
-                            End If
-
-                            content = Mid(content, myteks.Length + mytext1.Length + 1)
-                            myIndex = 0
+                            tag = Mid(content, InStr(content, "<"), InStr(InStr(content, "<"), content, ">") - InStr(content, "<") + 1)
+                            textBeforeTag = Mid(content, 1, InStr(content, "<") - 1)
+                            content = Mid(content, textBeforeTag.Length + tag.Length + 1)
+                            i = 0
                             isTerminatedSlash = ""
 
-                            If mytext1.ToLower().Contains(path_original_lower) And (mytext1.ToLower().Contains("<img ") Or mytext1.ToLower().Contains("<a ")) Then
-                                ' always lower when mendeteksi tag tersebut:
-                                mytext1 = mytext1.ToLower()
+                            If tag.ToLower().Contains(path_original_lower) And (tag.ToLower().Contains("<img ") Or tag.ToLower().Contains("<a ")) Then
+                                ' a tag that is rewritten is lower-cased first:
+                                tag = tag.ToLower()
 
                                 ' add attributes (if necessary):
-                                Dim mywidth As String = ""
-                                Dim myheight As String = ""
-                                Dim attributes As String = "&" & "bxcmsoverwrite" & "=" & "true"
-                                Dim myarr() As String = Nothing
+                                Dim width As String = ""
+                                Dim height As String = ""
+                                Dim attributes As String = "&bxcmsoverwrite=true"
+                                Dim words() As String = Nothing
 
-                                If mytext1.Contains("<img ") Then
+                                If tag.Contains("<img ") Then
                                     'if set sizes: 
-                                    mytext1 = mytext1.Replace("<", "").Replace(">", "")
-                                    myarr = mytext1.Split(" "c)
-                                    mytext1 = ""
+                                    tag = tag.Replace("<", "").Replace(">", "")
+                                    words = tag.Split(" "c)
+                                    tag = ""
 
-                                    For myIndex = 0 To myarr.Length - 1
-                                        c = myarr(myIndex).Replace("'", "").Replace("""", "")
+                                    For i = 0 To words.Length - 1
+                                        attribute = words(i).Replace("'", "").Replace("""", "")
 
-                                        If c.Contains("width=") Then
-                                            mywidth = Mid(c, Len("width=") + 1)
+                                        If attribute.Contains("width=") Then
+                                            width = Mid(attribute, Len("width=") + 1)
 
-                                            If mywidth.EndsWith("/") Then
-                                                mywidth = Mid(mywidth, 1, mywidth.Length - 1)
+                                            If width.EndsWith("/") Then
+                                                width = Mid(width, 1, width.Length - 1)
                                             End If
 
-                                            If Not IsNumeric(mywidth) Then
-                                                mywidth = ""
+                                            If Not IsNumeric(width) Then
+                                                width = ""
                                             Else
-                                                attributes = attributes & "&" & "width" & "=" & mywidth
+                                                attributes = attributes & "&width=" & width
                                             End If
                                         End If
 
-                                        If c.Contains("height=") Then
-                                            myheight = Mid(c, Len("height=") + 1)
+                                        If attribute.Contains("height=") Then
+                                            height = Mid(attribute, Len("height=") + 1)
 
-                                            If myheight.EndsWith("/") Then
-                                                myheight = Mid(myheight, 1, myheight.Length - 1)
+                                            If height.EndsWith("/") Then
+                                                height = Mid(height, 1, height.Length - 1)
                                             End If
 
-                                            If Not IsNumeric(myheight) Then
-                                                myheight = ""
+                                            If Not IsNumeric(height) Then
+                                                height = ""
                                             Else
-                                                attributes = attributes & "&" & "height" & "=" & myheight
+                                                attributes = attributes & "&height=" & height
                                             End If
                                         End If
                                     Next
 
-                                    For myIndex = 0 To myarr.Length - 1
-                                        If mytext1 <> "" Then
-                                            mytext1 = mytext1 & " "
+                                    For i = 0 To words.Length - 1
+                                        If tag <> "" Then
+                                            tag = tag & " "
                                         End If
 
-                                        If myarr(myIndex).Contains("src=") And myarr(myIndex).Contains(path_original_lower) Then
-                                            Dim getSource As String = Mid(myarr(myIndex), Len("src=") + 1).Replace("'", "").Replace("""", "")
+                                        If words(i).Contains("src=") And words(i).Contains(path_original_lower) Then
+                                            Dim value As String = Mid(words(i), Len("src=") + 1).Replace("'", "").Replace("""", "")
 
-                                            If getSource.EndsWith("/") Then
-                                                getSource = Mid(getSource, 1, getSource.Length - 1)
+                                            If value.EndsWith("/") Then
+                                                value = Mid(value, 1, value.Length - 1)
                                                 isTerminatedSlash = "/"
                                             End If
 
-                                            getSource = "src=""" & getSource.Replace(path_original_lower, path_new_lower) & attributes & """" & isTerminatedSlash
-                                            mytext1 = mytext1 & getSource
+                                            value = "src=""" & value.Replace(path_original_lower, path_new_lower) & attributes & """" & isTerminatedSlash
+                                            tag = tag & value
                                         Else
-                                            mytext1 = mytext1 & myarr(myIndex)
+                                            tag = tag & words(i)
                                         End If
                                     Next
-                                ElseIf mytext1.Contains("<a ") Then
-                                    mytext1 = mytext1.Replace("<", "").Replace(">", "")
-                                    myarr = mytext1.Split(" "c)
-                                    mytext1 = ""
+                                ElseIf tag.Contains("<a ") Then
+                                    tag = tag.Replace("<", "").Replace(">", "")
+                                    words = tag.Split(" "c)
+                                    tag = ""
 
-                                    For myIndex = 0 To myarr.Length - 1
-                                        If mytext1 <> "" Then
-                                            mytext1 = mytext1 & " "
+                                    For i = 0 To words.Length - 1
+                                        If tag <> "" Then
+                                            tag = tag & " "
                                         End If
 
-                                        If myarr(myIndex).Contains("href=") And myarr(myIndex).Contains(path_original_lower) Then
-                                            Dim getSource As String = Mid(myarr(myIndex), Len("href=") + 1).Replace("'", "").Replace("""", "")
+                                        If words(i).Contains("href=") And words(i).Contains(path_original_lower) Then
+                                            Dim value As String = Mid(words(i), Len("href=") + 1).Replace("'", "").Replace("""", "")
 
-                                            If getSource.EndsWith("/") Then
-                                                getSource = Mid(getSource, 1, getSource.Length - 1)
+                                            If value.EndsWith("/") Then
+                                                value = Mid(value, 1, value.Length - 1)
                                                 isTerminatedSlash = "/"
                                             End If
 
-                                            getSource = "href=""" & getSource.Replace(path_original_lower, path_new_lower) & attributes & """" & isTerminatedSlash
-                                            mytext1 = mytext1 & getSource
+                                            value = "href=""" & value.Replace(path_original_lower, path_new_lower) & attributes & """" & isTerminatedSlash
+                                            tag = tag & value
                                         Else
-                                            mytext1 = mytext1 & myarr(myIndex)
+                                            tag = tag & words(i)
                                         End If
                                     Next
                                 End If
 
-                                mytext1 = "<" & mytext1 & ">"
+                                tag = "<" & tag & ">"
                             End If
 
-                            ikenyaKucing = ikenyaKucing & myteks & mytext1
+                            rewritten = rewritten & textBeforeTag & tag
                         End While
 
                         If content <> "" Then
-                            myTag = content
+                            textAfterTags = content
                         End If
 
-                        content = ikenyaKucing & myTag
+                        content = rewritten & textAfterTags
                     Catch ex As Exception
                         Logger.LogEntry(ex.Message & vbCrLf & ex.StackTrace)
                         content = item.content_text
