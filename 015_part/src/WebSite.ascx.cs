@@ -43,12 +43,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
             // The setter first detaches the handler from the old control and then attaches it to
             // the new one. Reassigning the control therefore never leaves a handler on a stale
             // instance or subscribes it twice.
-            System.EventHandler value_1 = new System.EventHandler(this.lnkClose_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnkClose_Click);
             if (this._lnkClose != null)
-                this._lnkClose.Click -= value_1;
+                this._lnkClose.Click -= handler;
             this._lnkClose = value;
             if (this._lnkClose != null)
-                this._lnkClose.Click += value_1;
+                this._lnkClose.Click += handler;
         }
     }
 
@@ -66,12 +66,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnkCloseEdit_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnkCloseEdit_Click);
             if (this._lnkCloseEdit != null)
-                this._lnkCloseEdit.Click -= value_1;
+                this._lnkCloseEdit.Click -= handler;
             this._lnkCloseEdit = value;
             if (this._lnkCloseEdit != null)
-                this._lnkCloseEdit.Click += value_1;
+                this._lnkCloseEdit.Click += handler;
         }
     }
 
@@ -107,12 +107,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.site_url_prev_TextChanged);
+            System.EventHandler handler = new System.EventHandler(this.site_url_prev_TextChanged);
             if (this._site_url_prev != null)
-                this._site_url_prev.TextChanged -= value_1;
+                this._site_url_prev.TextChanged -= handler;
             this._site_url_prev = value;
             if (this._site_url_prev != null)
-                this._site_url_prev.TextChanged += value_1;
+                this._site_url_prev.TextChanged += handler;
         }
     }
 
@@ -130,12 +130,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_site_url_prev_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_site_url_prev_Click);
             if (this._lnk_site_url_prev != null)
-                this._lnk_site_url_prev.Click -= value_1;
+                this._lnk_site_url_prev.Click -= handler;
             this._lnk_site_url_prev = value;
             if (this._lnk_site_url_prev != null)
-                this._lnk_site_url_prev.Click += value_1;
+                this._lnk_site_url_prev.Click += handler;
         }
     }
 
@@ -153,12 +153,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.site_svc_prev_TextChanged);
+            System.EventHandler handler = new System.EventHandler(this.site_svc_prev_TextChanged);
             if (this._site_svc_prev != null)
-                this._site_svc_prev.TextChanged -= value_1;
+                this._site_svc_prev.TextChanged -= handler;
             this._site_svc_prev = value;
             if (this._site_svc_prev != null)
-                this._site_svc_prev.TextChanged += value_1;
+                this._site_svc_prev.TextChanged += handler;
         }
     }
 
@@ -176,12 +176,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_site_svc_prev_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_site_svc_prev_Click);
             if (this._lnk_site_svc_prev != null)
-                this._lnk_site_svc_prev.Click -= value_1;
+                this._lnk_site_svc_prev.Click -= handler;
             this._lnk_site_svc_prev = value;
             if (this._lnk_site_svc_prev != null)
-                this._lnk_site_svc_prev.Click += value_1;
+                this._lnk_site_svc_prev.Click += handler;
         }
     }
 
@@ -199,12 +199,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_svc_prev_content_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_svc_prev_content_Click);
             if (this._lnk_svc_prev_content != null)
-                this._lnk_svc_prev_content.Click -= value_1;
+                this._lnk_svc_prev_content.Click -= handler;
             this._lnk_svc_prev_content = value;
             if (this._lnk_svc_prev_content != null)
-                this._lnk_svc_prev_content.Click += value_1;
+                this._lnk_svc_prev_content.Click += handler;
         }
     }
 
@@ -222,12 +222,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_svc_prev_file_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_svc_prev_file_Click);
             if (this._lnk_svc_prev_file != null)
-                this._lnk_svc_prev_file.Click -= value_1;
+                this._lnk_svc_prev_file.Click -= handler;
             this._lnk_svc_prev_file = value;
             if (this._lnk_svc_prev_file != null)
-                this._lnk_svc_prev_file.Click += value_1;
+                this._lnk_svc_prev_file.Click += handler;
         }
     }
 
@@ -245,12 +245,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.site_url_prod_TextChanged);
+            System.EventHandler handler = new System.EventHandler(this.site_url_prod_TextChanged);
             if (this._site_url_prod != null)
-                this._site_url_prod.TextChanged -= value_1;
+                this._site_url_prod.TextChanged -= handler;
             this._site_url_prod = value;
             if (this._site_url_prod != null)
-                this._site_url_prod.TextChanged += value_1;
+                this._site_url_prod.TextChanged += handler;
         }
     }
 
@@ -268,12 +268,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_site_url_prod_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_site_url_prod_Click);
             if (this._lnk_site_url_prod != null)
-                this._lnk_site_url_prod.Click -= value_1;
+                this._lnk_site_url_prod.Click -= handler;
             this._lnk_site_url_prod = value;
             if (this._lnk_site_url_prod != null)
-                this._lnk_site_url_prod.Click += value_1;
+                this._lnk_site_url_prod.Click += handler;
         }
     }
 
@@ -291,12 +291,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.site_svc_prod_TextChanged);
+            System.EventHandler handler = new System.EventHandler(this.site_svc_prod_TextChanged);
             if (this._site_svc_prod != null)
-                this._site_svc_prod.TextChanged -= value_1;
+                this._site_svc_prod.TextChanged -= handler;
             this._site_svc_prod = value;
             if (this._site_svc_prod != null)
-                this._site_svc_prod.TextChanged += value_1;
+                this._site_svc_prod.TextChanged += handler;
         }
     }
 
@@ -314,12 +314,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_site_svc_prod_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_site_svc_prod_Click);
             if (this._lnk_site_svc_prod != null)
-                this._lnk_site_svc_prod.Click -= value_1;
+                this._lnk_site_svc_prod.Click -= handler;
             this._lnk_site_svc_prod = value;
             if (this._lnk_site_svc_prod != null)
-                this._lnk_site_svc_prod.Click += value_1;
+                this._lnk_site_svc_prod.Click += handler;
         }
     }
 
@@ -337,12 +337,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_svc_prod_content_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_svc_prod_content_Click);
             if (this._lnk_svc_prod_content != null)
-                this._lnk_svc_prod_content.Click -= value_1;
+                this._lnk_svc_prod_content.Click -= handler;
             this._lnk_svc_prod_content = value;
             if (this._lnk_svc_prod_content != null)
-                this._lnk_svc_prod_content.Click += value_1;
+                this._lnk_svc_prod_content.Click += handler;
         }
     }
 
@@ -360,12 +360,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnk_svc_prod_file_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnk_svc_prod_file_Click);
             if (this._lnk_svc_prod_file != null)
-                this._lnk_svc_prod_file.Click -= value_1;
+                this._lnk_svc_prod_file.Click -= handler;
             this._lnk_svc_prod_file = value;
             if (this._lnk_svc_prod_file != null)
-                this._lnk_svc_prod_file.Click += value_1;
+                this._lnk_svc_prod_file.Click += handler;
         }
     }
 
@@ -401,12 +401,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.btDelete_Click);
+            System.EventHandler handler = new System.EventHandler(this.btDelete_Click);
             if (this._btDelete != null)
-                this._btDelete.Click -= value_1;
+                this._btDelete.Click -= handler;
             this._btDelete = value;
             if (this._btDelete != null)
-                this._btDelete.Click += value_1;
+                this._btDelete.Click += handler;
         }
     }
 
@@ -424,12 +424,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.btActive_Click);
+            System.EventHandler handler = new System.EventHandler(this.btActive_Click);
             if (this._btActive != null)
-                this._btActive.Click -= value_1;
+                this._btActive.Click -= handler;
             this._btActive = value;
             if (this._btActive != null)
-                this._btActive.Click += value_1;
+                this._btActive.Click += handler;
         }
     }
 
@@ -447,12 +447,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.btUpdate_Click);
+            System.EventHandler handler = new System.EventHandler(this.btUpdate_Click);
             if (this._btUpdate != null)
-                this._btUpdate.Click -= value_1;
+                this._btUpdate.Click -= handler;
             this._btUpdate = value;
             if (this._btUpdate != null)
-                this._btUpdate.Click += value_1;
+                this._btUpdate.Click += handler;
         }
     }
 
@@ -596,12 +596,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnkEdit_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnkEdit_Click);
             if (this._lnkEdit != null)
-                this._lnkEdit.Click -= value_1;
+                this._lnkEdit.Click -= handler;
             this._lnkEdit = value;
             if (this._lnkEdit != null)
-                this._lnkEdit.Click += value_1;
+                this._lnkEdit.Click += handler;
         }
     }
 
@@ -619,12 +619,12 @@ public class Controls_WebSite : System.Web.UI.UserControl
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         set
         {
-            System.EventHandler value_1 = new System.EventHandler(this.lnkProceed_Click);
+            System.EventHandler handler = new System.EventHandler(this.lnkProceed_Click);
             if (this._lnkProceed != null)
-                this._lnkProceed.Click -= value_1;
+                this._lnkProceed.Click -= handler;
             this._lnkProceed = value;
             if (this._lnkProceed != null)
-                this._lnkProceed.Click += value_1;
+                this._lnkProceed.Click += handler;
         }
     }
 
@@ -908,10 +908,10 @@ public class Controls_WebSite : System.Web.UI.UserControl
                     site = null;
 
                     err = ControlError;
-                    List<sp_site_selectResult> obberel_users_list = SiteUtility.WebsitesUsers(ref err);
+                    List<sp_site_selectResult> site_users_list = SiteUtility.WebsitesUsers(ref err);
                     ControlError = err;
 
-                    if (obberel_users_list == null)
+                    if (site_users_list == null)
                     {
                         this.LogErrorEvent?.Invoke(ControlError);
                         return;
@@ -920,11 +920,11 @@ public class Controls_WebSite : System.Web.UI.UserControl
                     // Keeps the rows of the shared site and user list that belong to this site and
                     // the signed-in account. If no row matches, the edit link stays hidden and an
                     // error is logged.
-                    var obberel_users_filtered = from x in obberel_users_list
-                                                   where CheckObberelUserVisibility(x)
+                    var site_users_filtered = from x in site_users_list
+                                                   where CheckSiteUserVisibility(x)
                                                    select x;
 
-                    if (obberel_users_filtered.Count() == 0)
+                    if (site_users_filtered.Count() == 0)
                     {
                         this.LogErrorEvent?.Invoke("Site account information is not found");
                         return;
@@ -932,7 +932,7 @@ public class Controls_WebSite : System.Web.UI.UserControl
 
                     // The edit link's visibility follows the isSiteAdmin flag of the first
                     // matching row.
-                    lnkEdit.Visible = (bool)obberel_users_filtered.ElementAtOrDefault(0).isSiteAdmin;
+                    lnkEdit.Visible = (bool)site_users_filtered.ElementAtOrDefault(0).isSiteAdmin;
                 }
             }
         }
@@ -948,7 +948,7 @@ public class Controls_WebSite : System.Web.UI.UserControl
     /// Rows with no account id never match, even though comparing two nulls with == would otherwise
     /// count as equal.
     /// </summary>
-    private bool CheckObberelUserVisibility(sp_site_selectResult x)
+    private bool CheckSiteUserVisibility(sp_site_selectResult x)
     {
         return x.site_id == SiteID && x.account_id.HasValue && x.account_id == SiteUtility.AccountID;
     }
@@ -1341,9 +1341,8 @@ public class Controls_WebSite : System.Web.UI.UserControl
         if (serviceURL == null)
             return;
 
-        var service_url = serviceURL;
         string err = ControlError;
-        var retcode = SiteUtility.ClearUpImageStore(service_url, ref err);
+        var retcode = SiteUtility.ClearUpImageStore(serviceURL, ref err);
         ControlError = err;
 
         if (retcode == false)
@@ -1383,10 +1382,10 @@ public class Controls_WebSite : System.Web.UI.UserControl
 
         // get content boxes of this site
         int? box_id = null;
-        bool? isComposite = null;
+        bool? isBoxActive = null;
 
         string err = ControlError;
-        List<sp_contentbox_selectResult> contentbox = BXMCSDBLayer.PI.GetContentBox(box_id, isComposite, SiteID, ref err);
+        List<sp_contentbox_selectResult> contentbox = BXMCSDBLayer.PI.GetContentBox(box_id, isBoxActive, SiteID, ref err);
         ControlError = err;
 
         if (contentbox == null)
@@ -1405,12 +1404,10 @@ public class Controls_WebSite : System.Web.UI.UserControl
 
         foreach (var item in contentbox)
         {
-            var contentbox_id = item.box_id;
-            var contentURL = serviceURL;
             var box_rel_url = siteURL + item.box_relative_url;
 
             err = ControlError;
-            bool cleared = SiteUtility.ClearUpBoxCache(contentbox_id, contentURL, box_rel_url, ref err);
+            bool cleared = SiteUtility.ClearUpBoxCache(item.box_id, serviceURL, box_rel_url, ref err);
             ControlError = err;
 
             // Processing stops at the first failure. Boxes before it have already been cleared and
