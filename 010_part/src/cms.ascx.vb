@@ -155,21 +155,21 @@ Public Class Controls_CMS
         End Set
     End Property
 
-    Public Property BoxURLPrev As String
+    Public Property ServiceURLPrev As String
         Get
-            Return CStr(ViewState("BoxURLPrev"))
+            Return CStr(ViewState("ServiceURLPrev"))
         End Get
         Set(value As String)
-            ViewState("BoxURLPrev") = value
+            ViewState("ServiceURLPrev") = value
         End Set
     End Property
 
-    Public Property BoxURLProd As String
+    Public Property ServiceURLProd As String
         Get
-            Return CStr(ViewState("BoxURLProd"))
+            Return CStr(ViewState("ServiceURLProd"))
         End Get
         Set(value As String)
-            ViewState("BoxURLProd") = value
+            ViewState("ServiceURLProd") = value
         End Set
     End Property
 
@@ -319,20 +319,20 @@ Public Class Controls_CMS
                 Me.site_url_prod.Text = .site_url_prod
                 Me.site_url_prod.NavigateUrl = .site_url_prod
 
-                Dim RV As Nullable(Of Boolean) = SiteUtility.isValidLink(.site_url_prev, Me.ControlError)
-                If RV.HasValue = False Then
+                Dim prevOK As Nullable(Of Boolean) = SiteUtility.isValidLink(.site_url_prev, Me.ControlError)
+                If prevOK.HasValue = False Then
                     RaiseEvent CloseMyself()
                     RaiseEvent LogError(Me.ControlError)
                     Exit Sub
                 End If
-                Dim RV2 As Nullable(Of Boolean) = SiteUtility.isValidLink(.site_url_prod, Me.ControlError)
-                If RV2.HasValue = False Then
+                Dim prodOK As Nullable(Of Boolean) = SiteUtility.isValidLink(.site_url_prod, Me.ControlError)
+                If prodOK.HasValue = False Then
                     RaiseEvent CloseMyself()
                     RaiseEvent LogError(Me.ControlError)
                     Exit Sub
                 End If
-                Me.isPrevOK = RV
-                Me.isProdOK = RV2
+                Me.isPrevOK = prevOK
+                Me.isProdOK = prodOK
                 Me.ltPrevOK.Text = IIf(Me.isPrevOK, "URL is OK", "Invalid URL")
                 Me.ltProdOK.Text = IIf(Me.isProdOK, "URL is OK", "Invalid URL")
 
@@ -429,8 +429,8 @@ Public Class Controls_CMS
 
             Dim content_saved As String = "Content container has been saved."
             Dim ls As List(Of sp_site_selectResult) = SiteUtility.GetSiteInfo(CInt(Me.SiteID), Me.ControlError)
-            Me.BoxURLPrev = ls(0).site_svc_prev
-            Me.BoxURLProd = ls(0).site_svc_prod
+            Me.ServiceURLPrev = ls(0).site_svc_prev
+            Me.ServiceURLProd = ls(0).site_svc_prod
 
             Dim err_prev As String = ""
             Dim err_prod As String = ""
@@ -438,8 +438,8 @@ Public Class Controls_CMS
             Dim err_srvc_prod As String = ""
             Dim validatePrev As Boolean = SiteUtility.isValidLink(ls(0).site_url_prev & "/" & url, err_prev)
             Dim validateProd As Boolean = SiteUtility.isValidLink(ls(0).site_url_prod & "/" & url, err_prod)
-            Dim validateSrvcPrev As Boolean = SiteUtility.isValidLink(Me.BoxURLPrev, err_srvc_prev)
-            Dim validateSrvcProd As Boolean = SiteUtility.isValidLink(Me.BoxURLProd, err_srvc_prod)
+            Dim validateSrvcPrev As Boolean = SiteUtility.isValidLink(Me.ServiceURLPrev, err_srvc_prev)
+            Dim validateSrvcProd As Boolean = SiteUtility.isValidLink(Me.ServiceURLProd, err_srvc_prod)
             If validatePrev = False Or validateProd = False Or validateSrvcPrev = False Or validateSrvcProd = False Then
                 content_saved &= " Warning! "
                 If validatePrev = False Then
@@ -657,14 +657,14 @@ Public Class Controls_CMS
         Me.doLoadContentItem()
         If isClearCacheAfterSave Then
             If Me.isContentPublished Then
-                If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLPrev, Me.URLPrev, Me.ControlError) = False Then
+                If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLPrev, Me.URLPrev, Me.ControlError) = False Then
                     RaiseEvent LogError(Me.ControlError)
                     Exit Sub
                 End If
             End If
 
             If Me.isContentDeployed Then
-                If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLProd, Me.URLProd, Me.ControlError) = False Then
+                If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLProd, Me.URLProd, Me.ControlError) = False Then
                     RaiseEvent LogError(Me.ControlError)
                     Exit Sub
                 End If
@@ -895,7 +895,7 @@ Public Class Controls_CMS
         Dim lmsg As String = ""
         If Me.doContentStatusChange(action_id, lmsg) Then
 
-            If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLProd, Me.URLProd, Me.ControlError) = False Then
+            If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLProd, Me.URLProd, Me.ControlError) = False Then
                 RaiseEvent LogError(Me.ControlError)
             Else
                 Me.doPostSaveContentItem(lmsg & msg)
@@ -916,7 +916,7 @@ Public Class Controls_CMS
         Dim lmsg As String = ""
         If Me.doContentStatusChange(action_id, lmsg) Then
 
-            If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLPrev, Me.URLPrev, Me.ControlError) = False Then
+            If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLPrev, Me.URLPrev, Me.ControlError) = False Then
                 RaiseEvent LogError(Me.ControlError)
             Else
                 Me.doPostSaveContentItem(lmsg & msg)
@@ -995,11 +995,11 @@ Public Class Controls_CMS
             Dim tmp As String = ""
             'Perform cleanup only when there is any content item to un-publish of un-deploy.
             If Me.PreviewContentCount > 0 Then
-                SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLPrev, Me.URLPrev, tmp)
+                SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLPrev, Me.URLPrev, tmp)
                 msg &= " Container preview destination cleanup status: " & tmp & "."
             End If
             If Me.DeployedContentCount > 0 Then
-                SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLProd, Me.URLProd, tmp)
+                SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLProd, Me.URLProd, tmp)
                 msg &= " Container production destination cleanup status: " & tmp & "."
             End If
         End If
@@ -1089,8 +1089,8 @@ Public Class Controls_CMS
                     RaiseEvent LogError("Item not found") : Exit Sub
                 End If
                 With ls_site(0)
-                    Me.BoxURLPrev = .site_svc_prev
-                    Me.BoxURLProd = .site_svc_prod
+                    Me.ServiceURLPrev = .site_svc_prev
+                    Me.ServiceURLProd = .site_svc_prod
                 End With
 
                 Dim ls_box As List(Of sp_contentbox_selectResult) = PI.GetContentBox(Me.BoxID, Nothing, Nothing, Me.ControlError)
@@ -1206,7 +1206,7 @@ Public Class Controls_CMS
     'Events. Clear cache
     '****************************************************************************************
     Protected Sub lnkClearPreviewCache_Click(sender As Object, e As EventArgs) Handles lnkClearPreviewCache.Click
-        If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLPrev, Me.URLPrev, Me.ControlError) = False Then
+        If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLPrev, Me.URLPrev, Me.ControlError) = False Then
             RaiseEvent LogError(Me.ControlError)
         Else
             RaiseEvent LogSuccess("Preview service cache has been cleared.")
@@ -1214,7 +1214,7 @@ Public Class Controls_CMS
     End Sub
 
     Protected Sub lnkClearProductionCache_Click(sender As Object, e As EventArgs) Handles lnkClearProductionCache.Click
-        If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.BoxURLProd, Me.URLProd, Me.ControlError) = False Then
+        If SiteUtility.ClearUpBoxCache(CInt(Me.BoxID), Me.ServiceURLProd, Me.URLProd, Me.ControlError) = False Then
             RaiseEvent LogError(Me.ControlError)
         Else
             RaiseEvent LogSuccess("Production service cache has been cleared.")
