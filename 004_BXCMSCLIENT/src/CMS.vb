@@ -18,7 +18,7 @@ Public Class CMS
         Try
             Dim handler As System.Web.UI.Page = TryCast(System.Web.HttpContext.Current.Handler, System.Web.UI.Page)
 
-            ' Xóa cache
+            ' The service's forwarded clear: drop this box's cache
             If System.Web.HttpContext.Current.Request.QueryString("box_id") Is Nothing = False _
                 And System.Web.HttpContext.Current.Request.QueryString("pwd") Is Nothing = False _
                 And System.Web.HttpContext.Current.Request.QueryString("box_id") <> "" _

@@ -12,7 +12,7 @@ Public Class ImageCore
         Dim extension As String
         Dim path_parts As String()
         Dim file_part As String
-        Dim file_name As String
+        Dim referrer As String
         Dim name_parts As String()
         path = path.Replace("/", "\").ToLower()
         If path.Contains(".\") Or path.Contains("syswow64") Or path.Contains("windows") Or path.Contains("system") Then Return False
@@ -28,17 +28,17 @@ Public Class ImageCore
         Next
         If ConfigurationManager.AppSettings("isRequestValidator") IsNot Nothing Then
             If ConfigurationManager.AppSettings("isRequestValidator") = "1" Then
-                file_name = ""
+                referrer = ""
                 If HttpContext.Current.Request.UrlReferrer Is Nothing Then
                     Return False
                 End If
-                file_name = HttpContext.Current.Request.UrlReferrer.ToString.ToString.ToLower
+                referrer = HttpContext.Current.Request.UrlReferrer.ToString.ToLower
                 If ConfigurationManager.AppSettings("ACCEPTED_URLS") IsNot Nothing And ConfigurationManager.AppSettings("ACCEPTED_URLS") <> "" Then
                     Dim is_valid As Boolean = False
                     Dim Accepted_URLS As String()
                     Accepted_URLS = ConfigurationManager.AppSettings("ACCEPTED_URLS").Split("|")
                     For Index = 0 To Accepted_URLS.Length - 1
-                        If file_name.Contains(Accepted_URLS(Index).ToLower()) Then
+                        If referrer.Contains(Accepted_URLS(Index).ToLower()) Then
                             is_valid = True
                         End If
                     Next
@@ -104,8 +104,6 @@ Public Class ImageCore
             Dim save_file As Boolean = True
             If InStr(file_full_name, ".") > 0 Then extension = Mid(file_full_name, InStrRev(file_full_name, "."))
 
-            Dim original_file_name As String = file_full_name
-            If InStr(file_full_name, "\") > 0 Then original_file_name = Mid(file_full_name, InStrRev(file_full_name, "\") + 1)
             file_name = CommonUtility.GetEvneriaFileNameForSave(file_full_name, isLocal, extension)
 
 

@@ -1,13 +1,13 @@
 Imports Microsoft.VisualBasic
 
 Public Class ServiceConnector
-    <ThreadStatic> Private Shared sv_cms As sv_cms.IcmsClient = Nothing
+    <ThreadStatic> Private Shared _client As sv_cms.IcmsClient = Nothing
     Private Shared _connection_error As String = Nothing
     Public Shared Function ConnectServiceCMS() As sv_cms.IcmsClient
         Try
-            sv_cms = New sv_cms.IcmsClient()
-            sv_cms.Open()
-            Return sv_cms
+            _client = New sv_cms.IcmsClient()
+            _client.Open()
+            Return _client
         Catch ex As Exception
             _connection_error = ex.Message
             Return Nothing
@@ -16,7 +16,7 @@ Public Class ServiceConnector
 
     Public Shared Function CloseService() As Boolean
         Try
-            sv_cms.Close()
+            _client.Close()
             Return True
         Catch ex As Exception
             _connection_error = ex.Message

@@ -105,7 +105,6 @@ Public Class SiteUtility
     Public Shared Function ApplicationPath(ByRef err_msg As String) As String
         If HttpContext.Current.Application("ApplicationPath") Is Nothing Then
             Dim result As Boolean? = UpdateSiteSettings(HttpContext.Current.Request.ApplicationPath, HttpContext.Current.Request.PhysicalApplicationPath, err_msg) 'if returns true it means value was added to db
-            Dim PhysicalApplicationPath As String = ""
             If result.HasValue = False Then
                 Return Nothing
             End If

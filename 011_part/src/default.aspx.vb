@@ -102,27 +102,27 @@ Partial Public Class _Default
                 Exit Sub
             End If
 
-            Dim l1 = From i In oList _
+            Dim accountSites = From i In oList _
                 Where (i.account_id = SiteUtility.AccountID) And (SiteUtility.isAccountAdmin Or ((SiteUtility.isAccountAdmin = False) And (i.isActive = True))) _
                 Select New With {Key .site_id = i.site_id, Key .site_name = i.site_name}
 
             ' Key fields give the anonymous type value equality, so Distinct drops rows that share
             ' both site_id and site_name.
-            Dim l = (From i In l1 _
+            Dim sites = (From i In accountSites _
                 Distinct).ToList()
 
-            If l.Count = 0 Then
+            If sites.Count = 0 Then
                 Exit Sub
             End If
 
 
             Dim newList As New List(Of SiteNameList)
-            For Each i In l
-                Dim New_i As New SiteNameList
-                New_i.site_id = i.site_id
-                New_i.site_name = i.site_name
+            For Each i In sites
+                Dim site As New SiteNameList
+                site.site_id = i.site_id
+                site.site_name = i.site_name
 
-                newList.Add(New_i)
+                newList.Add(site)
             Next
 
             ' set the sorting order

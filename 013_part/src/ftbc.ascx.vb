@@ -19,9 +19,6 @@ Partial Class Controls_ftbc
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Not Page.IsPostBack Then
-        End If
-
         If ftb.Text = "" Then ftb.Text = "&nbsp;"
 
     End Sub

@@ -76,19 +76,19 @@ Partial Public Class Controls_UserAccount
             ltNoUserRecords.Text = "No user accounts found."
 
             '==== SP call
-            Dim _resultlist2 As List(Of sp_useraccount_selectResult) =
+            Dim _resultlist As List(Of sp_useraccount_selectResult) =
                 BXMCSDBLayer.PI.GetUserAccount(Nothing, Nothing, Nothing, Nothing, Nothing, ControlError)
             ' Nothing means the call failed and ControlError holds the message. An empty list is
             ' not an error and leaves "No user accounts found." showing.
-            If _resultlist2 Is Nothing Then
+            If _resultlist Is Nothing Then
                 RaiseEvent LogError(ControlError)
                 Exit Sub
-            ElseIf _resultlist2.Count = 0 Then
+            ElseIf _resultlist.Count = 0 Then
                 Exit Sub
             End If
             ' Admin accounts are always left out. With the checkbox unchecked, active and inactive
             ' accounts are both listed; with it checked, only active ones are.
-            Dim _result = From x In _resultlist2
+            Dim _result = From x In _resultlist
                           Where (x.isAdmin = False And
                           (x.isActive = isShowActiveOnly.Checked Or (isShowActiveOnly.Checked = False)))
             If _result.Count = 0 Then
@@ -153,12 +153,12 @@ Partial Public Class Controls_UserAccount
                 '= prepare account record for editing
                 AccountID = Int32.Parse(CType(e.Item.FindControl("account_id"), HiddenField).Value)
                 '=== To ensure account with actions cannot be deleted
-                btDelete.Visible = IIf(CType(e.Item.FindControl("ActionCounter"), Literal).Text = "0", True, False)
+                btDelete.Visible = (CType(e.Item.FindControl("ActionCounter"), Literal).Text = "0")
                 btActive.Visible = True
                 Dim _isActive As String = CType(e.Item.FindControl("isActive"), Literal).Text
                 ' Reads back the "Yes"/"No" written during data binding. Any text other than "no"
                 ' counts as active.
-                isActiveUser = IIf(_isActive.ToLower = "no", False, True)
+                isActiveUser = (_isActive.ToLower <> "no")
                 btActive.Text = IIf(isActiveUser, "deactivate", "activate")
                 btActive.CssClass = IIf(isActiveUser, "button_red", "button_green")
                 account_uid.Text = CType(e.Item.FindControl("account_uid"), Literal).Text
@@ -355,28 +355,28 @@ Partial Public Class Controls_UserAccount
                             End If
                             _newsitestr = _newsitestr & CType(item.FindControl("site_id"), HiddenField).Value
                             '= publisher yes/no
-                            Dim _thelist As RadioButtonList = CType(item.FindControl("isPublisher"), RadioButtonList)
+                            Dim _publisherList As RadioButtonList = CType(item.FindControl("isPublisher"), RadioButtonList)
                             ' A checked site with any option unselected aborts the whole save.
                             ' UpdateAccount is only called after the loop, so nothing is sent.
-                            If _thelist.SelectedIndex < 0 Then
+                            If _publisherList.SelectedIndex < 0 Then
                                 RaiseEvent LogError("Please specify publisher option for each checked site")
                                 Exit Sub
                             End If
-                            _newsitestr = _newsitestr & "^" & _thelist.Items.Item(_thelist.SelectedIndex).Value
+                            _newsitestr = _newsitestr & "^" & _publisherList.Items.Item(_publisherList.SelectedIndex).Value
                             '= deployer yes/no
-                            Dim _thelist1 As RadioButtonList = CType(item.FindControl("isDeployer"), RadioButtonList)
-                            If _thelist1.SelectedIndex < 0 Then
+                            Dim _deployerList As RadioButtonList = CType(item.FindControl("isDeployer"), RadioButtonList)
+                            If _deployerList.SelectedIndex < 0 Then
                                 RaiseEvent LogError("Please specify deployer option for each checked site")
                                 Exit Sub
                             End If
-                            _newsitestr = _newsitestr & "^" & _thelist1.Items.Item(_thelist1.SelectedIndex).Value
+                            _newsitestr = _newsitestr & "^" & _deployerList.Items.Item(_deployerList.SelectedIndex).Value
                             '= site admin yes/no
-                            Dim _thelist2 As RadioButtonList = CType(item.FindControl("isSiteAdmin"), RadioButtonList)
-                            If _thelist2.SelectedIndex < 0 Then
+                            Dim _siteAdminList As RadioButtonList = CType(item.FindControl("isSiteAdmin"), RadioButtonList)
+                            If _siteAdminList.SelectedIndex < 0 Then
                                 RaiseEvent LogError("Please specify site administrator option for each checked site")
                                 Exit Sub
                             End If
-                            _newsitestr = _newsitestr & "^" & _thelist2.Items.Item(_thelist2.SelectedIndex).Value
+                            _newsitestr = _newsitestr & "^" & _siteAdminList.Items.Item(_siteAdminList.SelectedIndex).Value
                         End If
                     End If
                 Next

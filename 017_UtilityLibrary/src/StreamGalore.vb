@@ -543,8 +543,7 @@ Public Class StreamGalore
                 If Not s = "" Then s = s & " "
                 ' A Byte gives 0 to 255, so "X" yields one or two digits, and a single digit is
                 ' padded below.
-                Dim i As Integer = Integer.Parse(buffer(j).ToString())
-                Dim h As String = i.ToString("X")
+                Dim h As String = buffer(j).ToString("X")
                 If h.Length = 1 Then h = "0" & h
                 s = s & h
             Next
