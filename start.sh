@@ -15,7 +15,7 @@ RUN=${BXCMS_RUN:-/tmp/bxcms}
 PORT=${BXCMS_PORT:-8080}
 export MONO_IOMAP=all
 
-[ -f 011_part/src/bin/BXCMS.dll ] && [ -f examples/customer/bin/Customer.dll ] || ./build.sh
+[ -f BXCMS/bin/BXCMS.dll ] && [ -f examples/customer/bin/Customer.dll ] || ./build.sh
 
 if ! mysqladmin ping >/dev/null 2>&1; then
   service mariadb start >/dev/null
@@ -31,13 +31,14 @@ mkdir -p "$RUN"
 site() {
   local dir="$RUN/$1"
   mkdir -p "$dir/bin" "$dir/Controls" "$dir/cms" "$dir/BXCMS_ContentFolder" "$dir/IMAGESTORE"
-  cp -r 011_part/src/bin/. "$dir/bin/"
-  [ -n "$4" ] && cp 012_part/src/service/default.aspx "$dir/"
-  [ -n "$4" ] || for part in 001 002 003 005 008 009 010 011 013 014 015 016; do
-    cp ${part}_*/src/*.aspx ${part}_*/src/*.Master ${part}_*/src/*.asax ${part}_*/src/*.svc "$dir/" 2>/dev/null || true
-    cp ${part}_*/src/*.ascx "$dir/Controls/" 2>/dev/null || true
-  done
-  cp 012_part/src/*.aspx "$dir/cms/" 2>/dev/null || true
+  cp -r BXCMS/bin/. "$dir/bin/"
+  if [ -n "$4" ]; then
+    cp BXCMS/service/default.aspx "$dir/"
+  else
+    cp BXCMS/*.aspx BXCMS/*.Master BXCMS/*.asax svcms/*.svc "$dir/"
+    cp BXCMS/Controls/*.ascx WebSite/*.ascx "$dir/Controls/"
+  fi
+  cp BXCMS/cms/*.aspx "$dir/cms/"
   ln -sfn BXCMS_ContentFolder "$dir/bxcms_contentfolder"
   sed -e "s#@ADMIN@#http://127.0.0.1:$PORT/#g" -e "s#@ISDEPLOY@#$4#g" -e "s#@ISLOCALDB@#$5#g" "config/$3" > "$dir/web.config"
   serve "$1" "$2"
