@@ -905,8 +905,6 @@ public class Controls_WebSite : System.Web.UI.UserControl
                     if (Convert.ToBoolean(site.isActive) == true)
                         lnkProceed.Visible = true;
 
-                    site = null;
-
                     err = ControlError;
                     List<sp_site_selectResult> site_users_list = SiteUtility.WebsitesUsers(ref err);
                     ControlError = err;
@@ -1002,8 +1000,6 @@ public class Controls_WebSite : System.Web.UI.UserControl
             {
                 btDelete.Visible = true;
             }
-
-            site = null;
 
             ToggleLinks(this.lnk_site_url_prev, this.site_url_prev);
             ToggleLinks(this.lnk_site_svc_prev, this.site_svc_prev);
@@ -1449,9 +1445,7 @@ public class Controls_WebSite : System.Web.UI.UserControl
 
         // IIf evaluates both arguments, so both columns are read whichever environment is asked
         // for. The chosen one is then converted to a string.
-        var v_svc = Convert.ToString(Interaction.IIf(isProduction, siteInfo[0].site_svc_prod, siteInfo[0].site_svc_prev));
-
-        return v_svc;
+        return Convert.ToString(Interaction.IIf(isProduction, siteInfo[0].site_svc_prod, siteInfo[0].site_svc_prev));
     }
 
     /// <summary>
@@ -1479,9 +1473,7 @@ public class Controls_WebSite : System.Web.UI.UserControl
             return null;
         }
 
-        var siteURL = Convert.ToString(Interaction.IIf(isProduction, siteInfo[0].site_url_prod, siteInfo[0].site_url_prev));
-
-        return siteURL;
+        return Convert.ToString(Interaction.IIf(isProduction, siteInfo[0].site_url_prod, siteInfo[0].site_url_prev));
     }
 
     #endregion

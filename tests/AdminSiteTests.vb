@@ -194,7 +194,7 @@ Public Class AdminSiteTests
         SaveNewAccount(SignInAdmin(), uid, "secret1")
         Dim u As Browser = SignIn(uid, "secret1")
         Click(u, "lnkChangePWD")
-        Press(u, "btLogin", Fields(u, "old_pwd", "secret1", "account_pwd", "secret2", "repeat_pwd", "secret2"))
+        Press(u, "btChangePWD", Fields(u, "old_pwd", "secret1", "account_pwd", "secret2", "repeat_pwd", "secret2"))
         Assert.Equal("Success! Password has been changed", Message(u))
         Assert.Contains("Welcome, " & uid, SignIn(uid, "secret2").Html)
     End Sub
@@ -206,7 +206,7 @@ Public Class AdminSiteTests
         For Each c In {({"", "secret2", "secret2", "Please enter old password"}), ({"admin123", "", "", "Please enter password"}),
                        ({"admin123", "abc", "abc", "Password must be at least 6 character long"}),
                        ({"admin123", "secret2", "secret3", "Passwords do not match"}), ({"wrong", "secret2", "secret2", "Old password is incorrect"})}
-            Press(u, "btLogin", Fields(u, "old_pwd", c(0), "account_pwd", c(1), "repeat_pwd", c(2)))
+            Press(u, "btChangePWD", Fields(u, "old_pwd", c(0), "account_pwd", c(1), "repeat_pwd", c(2)))
             Assert.Equal("Error: " & c(3), Message(u))
         Next
     End Sub
@@ -299,7 +299,7 @@ Public Class AdminSiteTests
         SaveNewAccount(b, uid, "secret1")
         Dim u As Browser = SignIn(uid, "secret1")
         Click(u, "lnkChangePWD")
-        Press(u, "btLogin", Fields(u, "old_pwd", "secret1", "account_pwd", "secret2", "repeat_pwd", "secret2"))
+        Press(u, "btChangePWD", Fields(u, "old_pwd", "secret1", "account_pwd", "secret2", "repeat_pwd", "secret2"))
         Click(b, "lnkManageAccounts")
         EditAccount(b, uid)
         Assert.Contains("$btActive", b.Html)

@@ -17,7 +17,7 @@ Public Class Controls_ChangePWD
 
     Protected WithEvents repeat_pwd As Global.System.Web.UI.WebControls.TextBox
 
-    Protected WithEvents btLogin As Global.System.Web.UI.WebControls.Button
+    Protected WithEvents btChangePWD As Global.System.Web.UI.WebControls.Button
 
     Protected ReadOnly Property Profile() As Global.System.Web.Profile.DefaultProfile
         Get
@@ -59,7 +59,7 @@ Public Class Controls_ChangePWD
     Public Event CloseMyself As CloseMyselfEventHandler
     Public Delegate Sub CloseMyselfEventHandler()
 
-    Protected Sub btLogin_Click(sender As Object, e As System.EventArgs) Handles btLogin.Click
+    Protected Sub btChangePWD_Click(sender As Object, e As System.EventArgs) Handles btChangePWD.Click
         Dim pwd As String = account_pwd.Text
         Dim repeat As String = repeat_pwd.Text
         Dim old As String = old_pwd.Text
@@ -88,7 +88,7 @@ Public Class Controls_ChangePWD
 
         End If
 
-        Dim newAccountID As Integer? = Nothing
+        Dim retval As Integer? = Nothing
         ' Nothing means the lookup itself failed, and the message shown is whatever ControlError
         ' holds; an empty list means no account matched the old password.
         Dim ds As List(Of BXMCSDBLayer.sp_useraccount_selectResult) = BXMCSDBLayer.PI.GetUserAccount(SiteUtility.AccountID, SiteUtility.AccountName, old, True, Nothing, ControlError)
@@ -101,14 +101,14 @@ Public Class Controls_ChangePWD
 
         End If
 
-        Dim newAccount As New BXCMSObjectUtility.AccountUpdate
-        newAccount.account_pwd = pwd
-        newAccount.modUser = SiteUtility.AccountName
+        Dim pwdUpdate As New BXCMSObjectUtility.AccountUpdate
+        pwdUpdate.account_pwd = pwd
+        pwdUpdate.modUser = SiteUtility.AccountName
 
         ' A Nothing result means the update failed, and the error text again comes from
         ' ControlError.
-        newAccountID = BXMCSDBLayer.PI.UpdateAccount(SiteUtility.AccountID, newAccount, ControlError)
-        If newAccountID Is Nothing Then
+        retval = BXMCSDBLayer.PI.UpdateAccount(SiteUtility.AccountID, pwdUpdate, ControlError)
+        If retval Is Nothing Then
             RaiseEvent LogError(ControlError)
             Return
         End If

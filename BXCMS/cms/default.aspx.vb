@@ -106,7 +106,7 @@ Public Class cms_Default
 
         If Me.Application.Item("bxcms_" & intIsDeploy.ToString() & "_box_id_" & box_id.ToString()) Is Nothing Then
             Dim use_local_db As Boolean = False
-            Dim listLocalResult As List(Of sp_content_deliveryResult) = Nothing
+            Dim listResult As List(Of sp_content_deliveryResult) = Nothing
             messageText = ""
 
             If Not ConfigurationManager.AppSettings.Item("isLocalDB") Is Nothing AndAlso ConfigurationManager.AppSettings.Item("isLocalDB") = "1" Then
@@ -114,9 +114,9 @@ Public Class cms_Default
             End If
 
             If use_local_db Then
-                listLocalResult = PI.DeliverContent(box_id, intIsDeploy, messageText)
+                listResult = PI.DeliverContent(box_id, intIsDeploy, messageText)
 
-                If listLocalResult Is Nothing Then
+                If listResult Is Nothing Then
                     Logger.LogEntry(messageText)
                     doExecuteContent("")
                     Response.End()
@@ -146,15 +146,15 @@ Public Class cms_Default
                     Response.End()
                     Exit Sub
                 Else
-                    listLocalResult = cms_content_results.ToList()
+                    listResult = cms_content_results.ToList()
                 End If
             End If
 
-            If listLocalResult.Count() = 0 Then
+            If listResult.Count() = 0 Then
                 doExecuteContent("")
                 Response.End()
             Else
-                Dim item As sp_content_deliveryResult = listLocalResult(0)
+                Dim item As sp_content_deliveryResult = listResult(0)
                 content = item.content_text
                 Dim path_original_lower As String = item.path_original.ToLower()
                 Dim path_new_lower As String = item.path_new.ToLower()
